@@ -5,7 +5,6 @@ Imports System.Text
 ''' Every conversion goes through BitConverter, which uses host byte order. On little-endian hosts
 ''' index 0 is the low byte, which is what the Lo and Hi names here assume.
 ''' </summary>
-<System.Runtime.InteropServices.ClassInterface(System.Runtime.InteropServices.ClassInterfaceType.None)>
 <ComClass()>
 Public Class DataConv2
     Public Function Byte2Word(LoByte As Byte, HiByte As Byte) As Int16

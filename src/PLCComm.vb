@@ -98,6 +98,20 @@ Public MustInherit Class PLCComm
         Public fWordBit As Boolean
     End Structure
 
+    ''' <summary>デバイスタイプ毎のアクセス属性(JudgeDeviceTypeの戻り値)</summary>
+    Friend Structure DeviceCodeType
+        ''' <summary>ビットデバイスである</summary>
+        Public fBitDev As Boolean
+        ''' <summary>ワードデバイスである</summary>
+        Public fWordDev As Boolean
+        ''' <summary>ビット単位のアクセスができる</summary>
+        Public fBitOK As Boolean
+        ''' <summary>ワード単位のアクセスができる</summary>
+        Public fWordOK As Boolean
+        ''' <summary>デバイス番号が16進数である</summary>
+        Public fHex As Boolean
+    End Structure
+
     ''' <summary>通信状態に関する情報</summary>
     ''' <remarks>通信ソケット、接続状態</remarks>
     Friend Structure CommunicationInformation
@@ -712,6 +726,78 @@ Public MustInherit Class PLCComm
 
     End Sub
 
+
+    '----------------------------------------------------------------------------
+    ' MC protocol 3E frame (PLC_MCKV, PLC_SLMP)
+    '----------------------------------------------------------------------------
+    ''' <summary>送信バッファをクリアし、3Eフレームのヘッダー(サブヘッダー～サブコマンド)を作成する</summary>
+    ''' <returns>要求データの開始位置(Binary:15, ASCII:30)</returns>
+    Friend Function MakeMC3EHeader(ByVal cmd As Integer, ByVal subcmd As Integer) As Integer
+        Array.Clear(_ComInfo.Bufs, 0, _ComInfo.Bufs.Length)
+        ' The route and CPUCheckTime go into every request; the data length is left for
+        ' ExchangeMC3E, which knows the final length.
+        If _ComPrm.fAscii Then
+            Dim head As String = "5000" & _RoutePrm.Network.ToString("X2") & _RoutePrm.PC.ToString("X2") &
+                _RoutePrm.RequestIO.ToString("X4") & _RoutePrm.RequestSTN.ToString("X2") & "0000" &
+                _RoutePrm.CPUCheck.ToString("X4") & cmd.ToString("X4") & subcmd.ToString("X4")
+            Return Encoding.ASCII.GetBytes(head, 0, head.Length, _ComInfo.Bufs, 0)
+        End If
+        _ComInfo.Bufs(0) = &H50
+        _ComInfo.Bufs(2) = _RoutePrm.Network
+        _ComInfo.Bufs(3) = _RoutePrm.PC
+        CopyMemory(_ComInfo.Bufs, 4, _RoutePrm.RequestIO, 2)
+        _ComInfo.Bufs(6) = _RoutePrm.RequestSTN
+        CopyMemory(_ComInfo.Bufs, 9, _RoutePrm.CPUCheck, 2)
+        CopyMemory(_ComInfo.Bufs, 11, cmd, 2)
+        CopyMemory(_ComInfo.Bufs, 13, subcmd, 2)
+        Return 15
+    End Function
+
+    ''' <summary>3Eフレームの要求を送信し、応答のサブヘッダー・データ長・終了コードを検査する</summary>
+    ''' <param name="length">要求フレームの全長</param>
+    ''' <param name="dataIdx">応答データの開始位置</param>
+    ''' <param name="dataWords">応答データのワード数</param>
+    ''' <returns>0:正常, RET_*:通信異常, それ以外:PLCの終了コード</returns>
+    Friend Function ExchangeMC3E(ByVal length As Integer, ByRef dataIdx As Integer, ByRef dataWords As Integer) As Integer
+        Dim retc As Integer, rlen As Integer
+        ' One word is 2 bytes in binary and 4 hex characters in ASCII. The length field stands
+        ' one word before the monitoring timer (request) or the end code (response), and counts
+        ' from there to the end.
+        Dim w As Integer = If(_ComPrm.fAscii, 4, 2)
+        Dim lenPos As Integer = If(_ComPrm.fAscii, 14, 7)
+
+        If _ComPrm.fAscii Then
+            Encoding.ASCII.GetBytes((length - lenPos - w).ToString("X4"), 0, 4, _ComInfo.Bufs, lenPos)
+        Else
+            CopyMemory(_ComInfo.Bufs, lenPos, length - lenPos - w, 2)
+        End If
+        retc = SendData(length)
+        If retc <> 0 Then Return retc
+        retc = ReceiveWithTimeoutChecking(rlen)
+        If retc <> 0 Then Return retc
+
+        If rlen < lenPos + 2 * w Then Return RET_RECV_LENGTH_ERROR
+        Try
+            ' Subheader D0 00 (binary) or "D000" (ASCII).
+            If GetMC3EWord(0) <> If(_ComPrm.fAscii, &HD000S, &HD0S) Then Return RET_HEADER_INFO_ERROR
+            If (GetMC3EWord(lenPos) And &HFFFF) <> rlen - lenPos - w Then Return RET_RECV_LENGTH_ERROR
+            retc = GetMC3EWord(lenPos + w) And &HFFFF
+        Catch ex As Exception
+            Return RET_HEADER_INFO_ERROR
+        End Try
+        dataIdx = lenPos + 2 * w
+        dataWords = (rlen - dataIdx) \ w
+        ' A non-zero end code is returned as it is; the error information after it is not used.
+        Return retc
+    End Function
+
+    ''' <summary>受信バッファのidx位置から1ワード(Binary:2byte, ASCII:16進4文字)を取り出す</summary>
+    Friend Function GetMC3EWord(ByVal idx As Integer) As Short
+        If _ComPrm.fAscii Then
+            Return Convert.ToInt16(Encoding.ASCII.GetString(_ComInfo.Bufr, idx, 4), 16)
+        End If
+        Return BitConverter.ToInt16(_ComInfo.Bufr, idx)
+    End Function
 
     '----------------------------------------------------------------------------
     ' Copy Memory Method

@@ -2,6 +2,22 @@
 Public Class PLC_Fins
     Inherits PLCComm
 
+    ''' <summary>ビット番号の最大値(ビットマスク)</summary>
+    Private Const DEV_BIT_E7 As Integer = 15
+    ''' <summary>1ワードのビット数</summary>
+    Private Const DEV_BIT_E8 As Integer = 16
+    ''' <summary>EMバンク番号の最大値(E0～E18)</summary>
+    Private Const DEV_BIT_E10 As Integer = &H18
+    ''' <summary>ワードデバイスのタイプ(ビットタイプ + 100)</summary>
+    Private Const DEV_WORD_W As Integer = 101
+    Private Const DEV_WORD_H As Integer = 102
+    Private Const DEV_WORD_A As Integer = 103
+    Private Const DEV_WORD_T As Integer = 104
+    Private Const DEV_WORD_C As Integer = 105
+    Private Const DEV_WORD_D As Integer = 106
+    Private Const DEV_WORD_E As Integer = 107
+    Private Const DEV_WORD_E0 As Integer = 108
+
     Public Sub New()
         ' New instances default to port 9600 and binary framing; both come from the base class
         ' fields and can still be changed through the properties.
@@ -1023,6 +1039,10 @@ Public Class PLC_Fins
         If Not SeparateDevice(Device, DevTyp, DevNo, BitNo) Then
             Return ""
         End If
+        ' A bit address gives the word that holds it: the word type is the bit type + 100.
+        If BitNo <> -1 Then
+            DevTyp = DevTyp + 100
+        End If
         BitNo = -1
         Return RemakeDevice(DevTyp, DevNo, BitNo, 0)
     End Function
@@ -1062,6 +1082,83 @@ Public Class PLC_Fins
         Return idxsnd
     End Function
 
+
+    ''' <summary>送信バッファをクリアし、FINSヘッダーとコマンドを作成する</summary>
+    ''' <param name="cmd">コマンドコード(MRC*256+SRC)</param>
+    ''' <returns>パラメータ開始位置(TCP:28 UDP:12)</returns>
+    ''' <remarks>TCPの場合はFINS/TCPヘッダー(FINS FRAME SEND)を前に付ける</remarks>
+    Private Function MakeHeaderAndCommandData(cmd As Integer) As Integer
+        Dim idxsnd As Integer = 0
+
+        Array.Clear(_ComInfo.Bufs, 0, _ComInfo.Bufs.Length)
+        If Not IsUdp Then
+            idxsnd = MakeFinsTCPHeader(2)
+        End If
+        With _ComInfo
+            ' ICF 80 (command, response required), RSV 0, GCT 2, then the destination from the
+            ' route properties and the source: SNA 0, SA1 (the node from the FINS/TCP exchange,
+            ' &HFE until then) and SA2 0. SID stays 0; CheckHeaderData compares the echoed SID
+            ' and command with this request.
+            .Bufs(idxsnd + 0) = &H80
+            .Bufs(idxsnd + 2) = &H2
+            .Bufs(idxsnd + 3) = CByte(DNA)
+            .Bufs(idxsnd + 4) = CByte(DA1)
+            .Bufs(idxsnd + 5) = CByte(DA2)
+            .Bufs(idxsnd + 7) = CByte(SA1)
+            .Bufs(idxsnd + 10) = CByte((cmd >> 8) And &HFF)
+            .Bufs(idxsnd + 11) = CByte(cmd And &HFF)
+        End With
+        Return idxsnd + 12
+    End Function
+
+    ''' <summary>FINS/TCPヘッダーのデータ長を設定する(UDPでは何もしない)</summary>
+    ''' <param name="idx">送信フレームの全長</param>
+    Private Sub SetFinsTCPHeaderLength(idx As Integer)
+        If IsUdp Then
+            Return
+        End If
+        ' The length counts the bytes after the length field itself, high byte first.
+        Dim i As Integer = System.Net.IPAddress.HostToNetworkOrder(idx - 8)
+        CopyMemory(_ComInfo.Bufs, 4, i, 4)
+    End Sub
+
+    ''' <summary>応答フレームのヘッダーを検査する</summary>
+    ''' <param name="rcvLen">受信データ長</param>
+    ''' <param name="endCode">終了コード(MRES*256+SRES)</param>
+    ''' <param name="dataIdx">応答データの開始位置(TCP:30 UDP:14)</param>
+    ''' <param name="dataLen">応答データのバイト数</param>
+    ''' <returns>0:正常 RET_RECV_LENGTH_ERROR:長さ不足 RET_HEADER_INFO_ERROR:ヘッダー不正</returns>
+    Private Function CheckHeaderData(rcvLen As Integer, ByRef endCode As Short, ByRef dataIdx As Integer, ByRef dataLen As Integer) As Integer
+        Dim h As Integer = 0
+        Dim i As Integer
+
+        With _ComInfo
+            If Not IsUdp Then
+                If rcvLen < 16 Then
+                    Return RET_RECV_LENGTH_ERROR
+                End If
+                CopyMemory(i, .Bufr, 8)
+                If .Bufr(0) <> AscW("F"c) Or .Bufr(1) <> AscW("I"c) Or .Bufr(2) <> AscW("N"c) Or
+                   .Bufr(3) <> AscW("S"c) Or System.Net.IPAddress.NetworkToHostOrder(i) <> 2 Then
+                    Return RET_HEADER_INFO_ERROR
+                End If
+                h = 16
+            End If
+            If rcvLen < h + 14 Then
+                Return RET_RECV_LENGTH_ERROR
+            End If
+            ' A response has bit 6 of ICF set and echoes the SID and the command it answers.
+            If (.Bufr(h) And &H40) = 0 Or .Bufr(h + 9) <> .Bufs(h + 9) Or
+               .Bufr(h + 10) <> .Bufs(h + 10) Or .Bufr(h + 11) <> .Bufs(h + 11) Then
+                Return RET_HEADER_INFO_ERROR
+            End If
+            CopyMemory(endCode, .Bufr, h + 12)
+            endCode = System.Net.IPAddress.NetworkToHostOrder(endCode)
+        End With
+        dataIdx = h + 14
+        dataLen = rcvLen - dataIdx
+        Return 0
+    End Function
 
     ''' <summary>機器情報テーブルに依存するデバイス情報の設定</summary>
     ''' <param name="idx">コマンド送信部の設定開始位置</param>
@@ -1566,6 +1663,26 @@ Public Class PLC_Fins
     ''' <returns>True/False</returns>
     Public Overrides Function IsOpened() As Boolean
         Return MyBase.IsOpened
+    End Function
+
+    ''' <summary>ユニットとの回線オープン(TCPの場合はFINSノードアドレスの交換も行う)</summary>
+    ''' <returns>エラーコード(完了:0 失敗:0以外)</returns>
+    Public Overrides Function Open() As Integer
+        Dim retc As Integer
+
+        ' A second Open while open keeps the link and its node address.
+        If IsOpened() Then
+            Return RET_COMPLETED
+        End If
+        retc = MyBase.Open()
+        If retc <> 0 OrElse IsUdp Then
+            Return retc
+        End If
+        retc = GetFinsNodeAddressTCP()
+        If retc <> 0 Then
+            Close()
+        End If
+        Return retc
     End Function
 
     ''' <summary>ユニットとの回線クローズ</summary>

@@ -2,6 +2,27 @@
     Inherits PLCComm
 
     '-----------------------------------------------------------------------------
+    ' Device types (D/P Code of the table below)
+    '-----------------------------------------------------------------------------
+    Private Const DEV_W As Integer = 10
+    Private Const DEV_TM As Integer = 11
+    Private Const DEV_Z As Integer = 12
+    Private Const DEV_T As Integer = 13
+    Private Const DEV_TC As Integer = 14
+    Private Const DEV_TS As Integer = 15
+    Private Const DEV_C As Integer = 16
+    Private Const DEV_CC As Integer = 17
+    Private Const DEV_CS As Integer = 18
+    Private Const DEV_CTH As Integer = 19
+    Private Const DEV_CTHC As Integer = 20
+    Private Const DEV_CTHS As Integer = 21
+    Private Const DEV_CTC As Integer = 22
+    Private Const DEV_CTCC As Integer = 23
+    Private Const DEV_CTCS As Integer = 24
+    Private Const DEV_AT As Integer = 25
+    Private Const DEV_CM As Integer = 26
+
+    '-----------------------------------------------------------------------------
     ' Compatible Series : Keyence KV-7000, KV-8000, KV-NC#H ...
     '-----------------------------------------------------------------------------
     '  Device name : (D/P Code : Type : Size : Access) : Description

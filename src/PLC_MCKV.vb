@@ -4,10 +4,18 @@ Option Strict On
 Imports System.Globalization
 Imports System.Runtime.InteropServices
 
-<ClassInterface(ClassInterfaceType.None)>
 <ComClass()>
 Public Class PLC_MCKV
 	Inherits PLCComm
+
+    '////////////////////////////////////////////////////
+    'デバイスタイプ(キーエンスのD/Pコード)
+    '
+    Private Const DEV_W As Integer = 10
+    Private Const DEV_T As Integer = 13
+    Private Const DEV_TC As Integer = 14
+    Private Const DEV_C As Integer = 16
+    Private Const DEV_CC As Integer = 17
 
     ''' <summary>
     ''' Default port for new instances.
@@ -395,7 +403,6 @@ Public Class PLC_MCKV
             .fWordBit = True
         End With
         ary.Add(dev)
-        ary.Add(dev)
 
         ary.Add(New DeviceInformation With {.Name = "T", .ComName = "T", .Description = "タイマ 接点", .fHex = False, .fBit = True, .fWord = False, .fWordBit = False})
         ary.Add(New DeviceInformation With {.Name = "TC", .ComName = "TC", .Description = "タイマ 現在値", .fHex = False, .fBit = False, .fWord = True, .fWordBit = False})
@@ -756,8 +763,9 @@ Public Class PLC_MCKV
                 End If
         End Select
 
+        ' R goes out as X, which the MC protocol numbers in hex like B, ZR (ZF) and W.
         Select Case typ
-            Case 1, 9, 10
+            Case 0, 1, 9, 10
                 bt.fHex = True
         End Select
 
@@ -1027,6 +1035,168 @@ Public Class PLC_MCKV
                 Return 0
         End Select
 
+    End Function
+
+    '/////////////////////////////////////////////////////////////////////////
+    'デバイスから連続してワード単位で読み出す
+    '
+    '●引数
+    'Device   In   先頭デバイス名称("DM100" "MR01000" など)
+    'size     In   読み出しワード数(ビットデバイスは16点で1ワード)
+    'data     Out  読み出したデータ
+    '
+    '戻り値  0:正常
+    '       以下 エラーコード
+    '
+    Public Overrides Function ReadDeviceBlock(ByVal Device As String, ByVal size As Integer, ByRef data() As Short) As Integer
+        Return AccessDeviceBlock(Device, size, data, False)
+    End Function
+
+    '/////////////////////////////////////////////////////////////////////////
+    'デバイスへ連続してワード単位で書き込む
+    '
+    '●引数
+    'Device   In   先頭デバイス名称("DM100" "MR01000" など)
+    'size     In   書き込みワード数(ビットデバイスは16点で1ワード)
+    'data     In   書き込むデータ
+    '
+    '戻り値  0:正常
+    '       以下 エラーコード
+    '
+    Public Overrides Function WriteDeviceBlock(ByVal Device As String, ByVal size As Integer, ByRef data() As Short) As Integer
+        Return AccessDeviceBlock(Device, size, data, True)
+    End Function
+
+    '/////////////////////////////////////////////////////////////////////////
+    '複数のデバイスから１ワードずつ読み出す(１デバイス毎にブロック読み出し)
+    '
+    Public Overrides Function ReadDeviceRandom(ByVal DeviceList() As String, ByVal size As Integer, ByRef data() As Short) As Integer
+        Return AccessDeviceRandom(DeviceList, size, data, False)
+    End Function
+
+    '/////////////////////////////////////////////////////////////////////////
+    '複数のデバイスへ１ワードずつ書き込む(１デバイス毎にブロック書き込み)
+    '
+    Public Overrides Function WriteDeviceRandom(ByVal DeviceList() As String, ByVal size As Integer, ByRef data() As Short) As Integer
+        Return AccessDeviceRandom(DeviceList, size, data, True)
+    End Function
+
+    ''' <summary>
+    ''' One block request per entry. Elapsed is the sum of the requests, and the first failure
+    ''' ends the call with its code; entries before it are already read or written.
+    ''' </summary>
+    Private Function AccessDeviceRandom(ByVal DeviceList() As String, ByVal size As Integer, ByRef data() As Short, ByVal fWrite As Boolean) As Integer
+        Dim buf(0) As Short
+        Dim RetVal As Integer
+        Dim T1 As Long = 0
+
+        If Not IsOpened() Then Return RET_NOT_OPENED
+        If DeviceList.Length <> size OrElse size < 1 OrElse data.Length < size Then Return RET_INVALID_ARGUMENT
+
+        For i As Integer = 0 To size - 1
+            buf(0) = data(i)
+            RetVal = AccessDeviceBlock(DeviceList(i), 1, buf, fWrite)
+            data(i) = buf(0)
+            T1 += _ComInfo.Elapsed
+            If RetVal <> 0 Then Exit For
+        Next
+        _ComInfo.Elapsed = T1
+        Return RetVal
+    End Function
+
+    ''' <summary>
+    ''' Batch read (0401) or write (1401) in word units (subcommand 0000), at most 960 words a
+    ''' request. A bit device packs 16 points a word, so the next request starts 16 points on
+    ''' per word. A word with a bit suffix ("DM100.3") gives RET_DEVICE_CODE_ERROR.
+    ''' </summary>
+    Private Function AccessDeviceBlock(ByVal Device As String, ByVal size As Integer, ByRef data() As Short, ByVal fWrite As Boolean) As Integer
+        Dim dtyp As Integer, dnum As Integer, bitn As Integer
+        Dim idx As Integer, lng As Integer, poi As Integer = 0
+        Dim dataIdx As Integer, dataWords As Integer
+        Dim RetVal As Integer
+
+        If Not IsOpened() Then Return RET_NOT_OPENED
+        If SeparateDevice(Device, dtyp, dnum, bitn, True) = False OrElse size < 1 OrElse data.Length < size Then Return RET_INVALID_ARGUMENT
+        Dim btyp As DeviceCodeType = JudgeDeviceType(dtyp, dnum, bitn)
+        If btyp.fWordOK = False Then Return RET_DEVICE_CODE_ERROR
+
+        Dim sw As Stopwatch = Stopwatch.StartNew()
+        Do While size > 0
+            lng = Math.Min(size, 960)
+            idx = MakeMC3EHeader(If(fWrite, &H1401, &H401), 0)
+            idx = SetSendBufForDeviceInfo(idx, dtyp, dnum, btyp.fHex, lng)
+            If fWrite Then
+                For i As Integer = 0 To lng - 1
+                    idx = SetSendBufForDataInfo(idx, data(poi + i))
+                Next
+            End If
+            RetVal = ExchangeMC3E(idx, dataIdx, dataWords)
+            If RetVal = 0 AndAlso Not fWrite AndAlso dataWords < lng Then RetVal = RET_RECV_LENGTH_ERROR
+            If RetVal <> 0 Then
+                sw.Stop()
+                _ComInfo.Elapsed = sw.ElapsedMilliseconds
+                Return RetVal
+            End If
+            If Not fWrite Then
+                For i As Integer = 0 To lng - 1
+                    data(poi + i) = GetMC3EWord(dataIdx + i * If(IsAscii, 4, 2))
+                Next
+            End If
+            poi += lng
+            dnum += If(btyp.fBitDev, lng * DEV_C, lng)
+            size -= lng
+        Loop
+        sw.Stop()
+        _ComInfo.Elapsed = sw.ElapsedMilliseconds
+        Return 0
+    End Function
+
+    '/////////////////////////////////////////////////////////////////////////
+    'ビットデバイス１点に書き込む(ビット単位の一括書き込み 1401/0001)
+    '
+    Private Function WriteBitDevice(ByVal Device As String, ByVal fset As Boolean) As Integer
+        Dim dtyp As Integer, dnum As Integer, bitn As Integer
+        Dim idx As Integer, dataIdx As Integer, dataWords As Integer
+
+        If Not IsOpened() Then Return RET_NOT_OPENED
+        If SeparateDevice(Device, dtyp, dnum, bitn, True) = False Then Return RET_INVALID_ARGUMENT
+        Dim btyp As DeviceCodeType = JudgeDeviceType(dtyp, dnum, bitn)
+        If btyp.fBitDev = False Then Return RET_DEVICE_CODE_ERROR
+
+        Dim sw As Stopwatch = Stopwatch.StartNew()
+        idx = MakeMC3EHeader(&H1401, 1)
+        idx = SetSendBufForDeviceInfo(idx, dtyp, dnum, btyp.fHex, 1)
+        ' One point: ASCII "1"/"0"; binary packs two points a byte, the first in the high nibble.
+        If IsAscii Then
+            _ComInfo.Bufs(idx) = CByte(If(fset, AscW("1"c), AscW("0"c)))
+        Else
+            _ComInfo.Bufs(idx) = CByte(If(fset, &H10, 0))
+        End If
+        Dim RetVal As Integer = ExchangeMC3E(idx + 1, dataIdx, dataWords)
+        sw.Stop()
+        _ComInfo.Elapsed = sw.ElapsedMilliseconds
+        Return RetVal
+    End Function
+
+    ''' <summary>
+    ''' Writes the device field (binary or ASCII by IsAscii) followed by the number of points.
+    ''' </summary>
+    Private Function SetSendBufForDeviceInfo(ByVal idx As Integer, ByVal typ As Integer, ByVal num As Integer, ByVal fHex As Boolean, ByVal count As Integer) As Integer
+        If IsAscii Then
+            idx = SetSendBufForDeviceInfoAsc(idx, typ, num, fHex)
+        Else
+            idx = SetSendBufForDeviceInfoBin(idx, typ, num)
+        End If
+        Return SetSendBufForDataInfo(idx, CShort(count))
+    End Function
+
+    ''' <summary>
+    ''' Writes one word: 4 hex characters in ASCII, 2 bytes low byte first in binary.
+    ''' </summary>
+    Private Function SetSendBufForDataInfo(ByVal idx As Integer, ByVal data As Short) As Integer
+        If IsAscii Then Return SetSendBufForDataInfoAsc(idx, data)
+        CopyMemory(_ComInfo.Bufs, idx, data, 2)
+        Return idx + 2
     End Function
 
     '================================== オーバーライドメソッドリスト ========================================

@@ -6,10 +6,52 @@ Imports System.Net.NetworkInformation
 Imports System.Net.Sockets
 Imports System.Runtime.InteropServices
 
-<ClassInterface(ClassInterfaceType.None)>
 <ComClass()>
 Partial Public Class PLC_SLMP
     Inherits PLCComm
+
+    ''' <summary>
+    ''' デバイスタイプ(GetDeviceCodeAsc/Binの順)
+    ''' </summary>
+    Private Const DEV_SM As Integer = 0
+    Private Const DEV_SD As Integer = 1
+    Private Const DEV_X As Integer = 2
+    Private Const DEV_Y As Integer = 3
+    Private Const DEV_M As Integer = 4
+    Private Const DEV_L As Integer = 5
+    Private Const DEV_F As Integer = 6
+    Private Const DEV_V As Integer = 7
+    Private Const DEV_B As Integer = 8
+    Private Const DEV_D As Integer = 9
+    Private Const DEV_W As Integer = 10
+    Private Const DEV_TS As Integer = 11
+    Private Const DEV_TC As Integer = 12
+    Private Const DEV_TN As Integer = 13
+    Private Const DEV_LTS As Integer = 14
+    Private Const DEV_LTC As Integer = 15
+    Private Const DEV_LTN As Integer = 16
+    Private Const DEV_STS As Integer = 17
+    Private Const DEV_STC As Integer = 18
+    Private Const DEV_STN As Integer = 19
+    Private Const DEV_LSTS As Integer = 20
+    Private Const DEV_LSTC As Integer = 21
+    Private Const DEV_LSTN As Integer = 22
+    Private Const DEV_CS As Integer = 23
+    Private Const DEV_CC As Integer = 24
+    Private Const DEV_CN As Integer = 25
+    Private Const DEV_LCS As Integer = 26
+    Private Const DEV_LCC As Integer = 27
+    Private Const DEV_LCN As Integer = 28
+    Private Const DEV_SB As Integer = 29
+    Private Const DEV_SW As Integer = 30
+    Private Const DEV_S As Integer = 31
+    Private Const DEV_DX As Integer = 32
+    Private Const DEV_DY As Integer = 33
+    Private Const DEV_Z As Integer = 34
+    Private Const DEV_LZ As Integer = 35
+    Private Const DEV_R As Integer = 36
+    Private Const DEV_ZR As Integer = 37
+    Private Const DEV_RD As Integer = 38
 
 #Region "属性"
 
@@ -419,6 +461,171 @@ Partial Public Class PLC_SLMP
 
         Return RET_INVALID_ARGUMENT
 
+    End Function
+
+
+    ''' <summary>
+    ''' 指定されたデバイスから連続してワード単位で読み出す
+    ''' </summary>
+    ''' <param name="Device">先頭デバイス(D100, M96など)</param>
+    ''' <param name="size">ワード数(ビットデバイスは16点で1ワード)</param>
+    ''' <param name="data">読み出したデータ</param>
+    ''' <returns>0:成功, 0以外:エラーコード</returns>
+    Public Overrides Function ReadDeviceBlock(ByVal Device As String, ByVal size As Integer, ByRef data() As Short) As Integer
+        Return AccessDeviceBlock(Device, size, data, False)
+    End Function
+
+    ''' <summary>
+    ''' 指定されたデバイスへ連続してワード単位で書き込む
+    ''' </summary>
+    ''' <param name="Device">先頭デバイス(D100, M96など)</param>
+    ''' <param name="size">ワード数(ビットデバイスは16点で1ワード)</param>
+    ''' <param name="data">書き込むデータ</param>
+    ''' <returns>0:成功, 0以外:エラーコード</returns>
+    Public Overrides Function WriteDeviceBlock(ByVal Device As String, ByVal size As Integer, ByRef data() As Short) As Integer
+        Return AccessDeviceBlock(Device, size, data, True)
+    End Function
+
+    ''' <summary>
+    ''' 複数のデバイスから1ワードずつ読み出す
+    ''' </summary>
+    ''' <returns>0:成功, 0以外:エラーコード</returns>
+    Public Overrides Function ReadDeviceRandom(ByVal DeviceList() As String, ByVal size As Integer, ByRef data() As Short) As Integer
+        Return AccessDeviceRandom(DeviceList, size, data, False)
+    End Function
+
+    ''' <summary>
+    ''' 複数のデバイスへ1ワードずつ書き込む
+    ''' </summary>
+    ''' <returns>0:成功, 0以外:エラーコード</returns>
+    Public Overrides Function WriteDeviceRandom(ByVal DeviceList() As String, ByVal size As Integer, ByRef data() As Short) As Integer
+        Return AccessDeviceRandom(DeviceList, size, data, True)
+    End Function
+
+    ''' <summary>
+    ''' 1デバイス毎にブロック読み出し/書き込みを行う
+    ''' </summary>
+    ''' <remarks>Elapsed is the sum of the requests. The first failure ends the call with its code.</remarks>
+    Private Function AccessDeviceRandom(ByVal DeviceList() As String, ByVal size As Integer, ByRef data() As Short, ByVal fWrite As Boolean) As Integer
+        Dim buf(0) As Short
+        Dim ret As Integer
+        Dim st As Long = 0
+
+        If (Not IsOpened()) Then Return RET_NOT_OPENED
+        If (DeviceList.Length <> size OrElse size < 1 OrElse data.Length < size) Then Return RET_INVALID_ARGUMENT
+
+        For i As Integer = 0 To size - 1
+            buf(0) = data(i)
+            ret = AccessDeviceBlock(DeviceList(i), 1, buf, fWrite)
+            data(i) = buf(0)
+            st += _ComInfo.Elapsed
+            If (ret <> 0) Then Exit For
+        Next
+        _ComInfo.Elapsed = st
+        Return ret
+    End Function
+
+    ''' <summary>
+    ''' 一括読み出し(0401)/一括書き込み(1401) ワード単位(サブコマンド0002)
+    ''' </summary>
+    ''' <remarks>
+    ''' At most 960 words a request. A bit device packs 16 points a word, so the next request starts
+    ''' 16 points on per word. A word with a bit position ("D100.3") gives RET_DEVICE_CODE_ERROR.
+    ''' </remarks>
+    Private Function AccessDeviceBlock(ByVal Device As String, ByVal size As Integer, ByRef data() As Short, ByVal fWrite As Boolean) As Integer
+        Dim typ, num, bitp As Integer
+        Dim idx, lng, dataIdx, dataWords, ret As Integer
+        Dim poi As Integer = 0
+
+        If (Not IsOpened()) Then Return RET_NOT_OPENED
+        If (SeparateDevice(Device, typ, num, bitp) = False OrElse size < 1 OrElse data.Length < size) Then
+            Return RET_INVALID_ARGUMENT
+        End If
+        Dim devtype As DeviceCodeType = JudgeDeviceType(typ, num, bitp)
+        If (devtype.fWordOK = False) Then Return RET_DEVICE_CODE_ERROR
+
+        Dim sw As Stopwatch = Stopwatch.StartNew()
+        Do While (size > 0)
+            lng = Math.Min(size, 960)
+            idx = MakeMC3EHeader(If(fWrite, &H1401, &H401), 2)
+            idx = SetSendBufForDeviceInfo(idx, typ, num, devtype.fHex, lng)
+            If (fWrite = True) Then
+                For i As Integer = 0 To lng - 1
+                    idx = SetSendBufForDataInfo(idx, data(poi + i))
+                Next
+            End If
+            ret = ExchangeMC3E(idx, dataIdx, dataWords)
+            If (ret = 0 AndAlso fWrite = False AndAlso dataWords < lng) Then ret = RET_RECV_LENGTH_ERROR
+            If (ret <> 0) Then
+                sw.Stop()
+                _ComInfo.Elapsed = sw.ElapsedMilliseconds
+                Return ret
+            End If
+            If (fWrite = False) Then
+                For i As Integer = 0 To lng - 1
+                    data(poi + i) = GetMC3EWord(dataIdx + i * If(IsAscii, 4, 2))
+                Next
+            End If
+            poi += lng
+            num += If(devtype.fBitDev, lng * DEV_LTN, lng)
+            size -= lng
+        Loop
+        sw.Stop()
+        _ComInfo.Elapsed = sw.ElapsedMilliseconds
+        Return 0
+    End Function
+
+    ''' <summary>
+    ''' ビットデバイス1点に書き込む(一括書き込み 1401 ビット単位 サブコマンド0003)
+    ''' </summary>
+    ''' <param name="Device">ビットデバイス(M100など)</param>
+    ''' <param name="fset">True:ON, False:OFF</param>
+    ''' <returns>0:成功, 0以外:エラーコード</returns>
+    Private Function WriteBitDevice(ByVal Device As String, ByVal fset As Boolean) As Integer
+        Dim typ, num, bitp As Integer
+        Dim idx, dataIdx, dataWords As Integer
+
+        If (Not IsOpened()) Then Return RET_NOT_OPENED
+        If (SeparateDevice(Device, typ, num, bitp) = False) Then Return RET_INVALID_ARGUMENT
+        Dim devtype As DeviceCodeType = JudgeDeviceType(typ, num, bitp)
+        If (devtype.fBitDev = False) Then Return RET_DEVICE_CODE_ERROR
+
+        Dim sw As Stopwatch = Stopwatch.StartNew()
+        idx = MakeMC3EHeader(&H1401, 3)
+        idx = SetSendBufForDeviceInfo(idx, typ, num, devtype.fHex, 1)
+        ' One point: ASCII "1"/"0"; binary packs two points a byte, the first in the high nibble.
+        If (IsAscii = True) Then
+            _ComInfo.Bufs(idx) = CByte(If(fset, AscW("1"c), AscW("0"c)))
+        Else
+            _ComInfo.Bufs(idx) = CByte(If(fset, &H10, 0))
+        End If
+        Dim ret As Integer = ExchangeMC3E(idx + 1, dataIdx, dataWords)
+        sw.Stop()
+        _ComInfo.Elapsed = sw.ElapsedMilliseconds
+        Return ret
+    End Function
+
+    ''' <summary>
+    ''' デバイス情報(IsAsciiによりASCII/バイナリ)と点数を送信バッファにセットする
+    ''' </summary>
+    ''' <returns>セットした次の位置</returns>
+    Private Function SetSendBufForDeviceInfo(ByVal idx As Integer, ByVal typ As Integer, ByVal num As Integer, ByVal fHex As Boolean, ByVal count As Integer) As Integer
+        If (IsAscii = True) Then
+            idx = SetSendBufForDeviceInfoAsc(idx, typ, num, fHex)
+        Else
+            idx = SetSendBufForDeviceInfoBin(idx, typ, num)
+        End If
+        Return SetSendBufForDataInfo(idx, CShort(count))
+    End Function
+
+    ''' <summary>
+    ''' 1ワードを送信バッファにセットする(ASCII:16進4文字, バイナリ:下位バイトから2バイト)
+    ''' </summary>
+    ''' <returns>セットした次の位置</returns>
+    Private Function SetSendBufForDataInfo(ByVal idx As Integer, ByVal data As Short) As Integer
+        If (IsAscii = True) Then Return SetSendBufForDataInfoAsc(idx, data)
+        CopyMemory(_ComInfo.Bufs, idx, data, 2)
+        Return idx + 2
     End Function
 
 #End Region
@@ -909,6 +1116,8 @@ Partial Public Class PLC_SLMP
                                     Case Else
                                         Return False
                                 End Select
+                            Else
+                                Return False
                             End If
 
                         Case "C"    'LCS, LCC, LCN
@@ -1032,7 +1241,7 @@ Partial Public Class PLC_SLMP
             Select Case DevTyp
                 ' Only these word devices accept a ".n" bit suffix. The suffix is hex, so "D100.A"
                 ' is bit 10, and it must lie from 0 to DEV_LTC.
-                Case DEV_SD, DEV_D, DEV_W, DEV_SW, DEV_R, DEV_ZR
+                Case DEV_SD, DEV_D, DEV_W, DEV_SW, DEV_R, DEV_ZR, DEV_RD
                     If (sBit = True) Then
                         BitNum = Integer.Parse(dev(1), System.Globalization.NumberStyles.HexNumber)
                         If (BitNum < 0 Or BitNum > DEV_LTC) Then Return False
@@ -1419,6 +1628,12 @@ Partial Public Class PLC_SLMP
                     dn = "STC" & no.ToString("D4")
                 Case DEV_STN
                     dn = "STN" & no.ToString("D4")
+                Case DEV_LSTS
+                    dn = "LSTS" & no.ToString("D4")
+                Case DEV_LSTC
+                    dn = "LSTC" & no.ToString("D4")
+                Case DEV_LSTN
+                    dn = "LSTN" & no.ToString("D4")
                 Case DEV_CS
                     dn = "CS" & no.ToString("D4")
                 Case DEV_CC
