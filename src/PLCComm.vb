@@ -16,7 +16,7 @@ Public MustInherit Class PLCComm
     Friend Const BIT_SEPARATOR As String = "."
 
     ''' <summary>送受信用バッファサイズ(byte)</summary>
-    Friend Const DEF_BUFF_SIZE As Integer = &H1000
+    Friend Const DEF_BUFF_SIZE As Integer = &H2000
 
     ''' <summary>処理が正常完了した場合のリターン値</summary>
     Public Const RET_COMPLETED As Integer = &H00
@@ -234,7 +234,7 @@ Public MustInherit Class PLCComm
         _ComInfo.Sock = Nothing
         _ComInfo.ManEvt = Nothing
         _ComInfo.fOpened = False
-        ' Both buffers are fixed at 4096 bytes, and every request and response has to fit in them.
+        ' Both buffers are fixed at 8192 bytes, and every request and response has to fit in them.
         _ComInfo.Bufs = New Byte(DEF_BUFF_SIZE - 1) {}
         _ComInfo.Bufr = New Byte(DEF_BUFF_SIZE - 1) {}
         _ComInfo.Elapsed = 0
@@ -579,7 +579,7 @@ Public MustInherit Class PLCComm
     Friend Overridable Function SendData(ByVal length As Integer) As Integer
         Try
             ' With no open socket, Sock is Nothing and this call throws; the exception is caught
-            ' and returned as RET_SEND_FAILURED. length must not exceed the 4096-byte Bufs.
+            ' and returned as RET_SEND_FAILURED. length must not exceed the 8192-byte Bufs.
             If _ComInfo.Sock.Send(_ComInfo.Bufs, length, SocketFlags.None) > 0 Then
                 '通信ログを採取している場合は、データを送信した時刻とその内容を記録する
                 If _ComInfo.fLog Then SaveLoggingData(2, length)
@@ -604,7 +604,7 @@ Public MustInherit Class PLCComm
         ' data.
         Array.Clear(_ComInfo.Bufr, 0, _ComInfo.Bufr.Length)
         Try
-            ' A single Receive returns whatever has arrived, up to 4096 bytes, and RecvLen is that
+            ' A single Receive returns whatever has arrived, up to 8192 bytes, and RecvLen is that
             ' count. RecvLen is left unchanged on failure. A zero return, which on TCP means the
             ' peer closed, is reported the same way as a timeout.
             Dim rlen As Integer = _ComInfo.Sock.Receive(_ComInfo.Bufr, _ComInfo.Bufr.Length, SocketFlags.None)

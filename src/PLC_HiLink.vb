@@ -383,14 +383,20 @@
                 ' Accessing one word-device, or one of T, C, CTH and CTC is a one-word device
                 '----------------------------------------------------------------------------
                 DevNum += lng
-            Else
+            ElseIf DevTyp = 1 OrElse DevTyp = 5 Then
                 '----------------------------------------------------------------------------
-                ' Accessing one bit-device
+                ' Accessing one bit-device (B, VB: hexadecimal, 16 points a word)
                 '----------------------------------------------------------------------------
                 DevNum += lng * DEV_C
+            Else
+                '----------------------------------------------------------------------------
+                ' Accessing one channel (R, MR, LR, CR: channel*100+bit, one word a channel)
+                '----------------------------------------------------------------------------
+                DevNum += lng * 100
             End If
             ' The next chunk's start address has already been advanced above. Word devices and
-            ' T/C/CTH/CTC step by the count read; other bit devices step by lng * DEV_C.
+            ' T/C/CTH/CTC step by the count read, B and VB by lng * DEV_C, and the relays by lng
+            ' channels.
             size -= lng
         Loop
         ' Elapsed covers all chunks of this call, measured from before the first send.
@@ -527,11 +533,16 @@
                 ' Accessing one word-device
                 '----------------------------------------------------------------------------
                 DevNum += lng
-            Else
+            ElseIf DevTyp = 1 OrElse DevTyp = 5 Then
                 '----------------------------------------------------------------------------
-                ' Accessing one bit-device
+                ' Accessing one bit-device (B, VB: hexadecimal, 16 points a word)
                 '----------------------------------------------------------------------------
                 DevNum += lng * DEV_C
+            Else
+                '----------------------------------------------------------------------------
+                ' Accessing one channel (R, MR, LR, CR: channel*100+bit, one word a channel)
+                '----------------------------------------------------------------------------
+                DevNum += lng * 100
             End If
             ' The loop ends when every requested value has been sent. The chunk size for the last
             ' chunk is the remainder.
