@@ -68,7 +68,9 @@ Friend Class Fins
                 addr = Get16(req, p + 1)
                 Dim count As Integer = Get16(req, p + 4)
                 area = WordArea(req(p), addr)
-                If area IsNot Nothing Then
+                If addr + count > &H10000 Then
+                    endCode = &H1103                ' past the end of the area
+                ElseIf area IsNot Nothing Then
                     For k As Integer = 0 To count - 1
                         If cmd = &H101 Then
                             data.AddRange(Be(mem.GetWord(area, (addr + k) * 16), 2))

@@ -35,7 +35,8 @@ Friend Class HostLink
         Dim prefix As String = Nothing, first As Integer, num As Integer
         If f.Length < 3 OrElse Array.IndexOf({"RDS", "WRS", "WR"}, f(0)) < 0 Then
             reply = "E1"
-        ElseIf Not Parse(f(1).Split("."c)(0), prefix, first, num) Then
+        ElseIf Not Parse(f(1).Split("."c)(0), prefix, first, num) OrElse (f(0) <> "WR" AndAlso first \ 16 + CInt(f(2)) > &HFFFF) Then
+            ' Unknown device, or numbers past the end of the device (65535 words).
             reply = "E0"
         Else
             Dim step16 As Integer = If(prefix = "T" OrElse prefix = "C" OrElse prefix = "CTH" OrElse prefix = "CTC", 1, 16)

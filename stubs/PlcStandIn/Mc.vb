@@ -70,7 +70,9 @@ Friend Class Mc
             End If
             Dim count As Integer = Field(2)
             Dim isBit As Boolean = BitDevices.Contains(area)
-            If area Is Nothing OrElse Not Codes.ContainsKey(area) OrElse (bitUnits AndAlso Not isBit) Then
+            ' Unknown device, bit units on a word device, or points past the 24-bit device range.
+            If area Is Nothing OrElse Not Codes.ContainsKey(area) OrElse (bitUnits AndAlso Not isBit) OrElse
+               num + count * If(isBit AndAlso Not bitUnits, 16, 1) > &H1000000 Then
                 endCode = &HC056
             ElseIf bitUnits AndAlso cmd = &H401 Then
                 endCode = &HC059
