@@ -1,0 +1,109 @@
+Imports Xunit
+
+''' <summary>The checks, error codes and slips that the jobs rest on.</summary>
+Public Class RuleTests
+    Inherits StandInTest
+
+    <Theory>
+    <InlineData("fins")>
+    <InlineData("hilink")>
+    <InlineData("mckv")>
+    <InlineData("slmp")>
+    Public Sub EveryJobNeedsAnOpenLink(kind As String)
+        Dim p As PLCComm = Create(kind)
+        Dim d(0) As Short
+        Dim dev As String = If(kind = "fins", "W1.01", If(kind = "slmp", "D1.1", "DM1.1"))
+        Assert.Equal(PLCComm.RET_NOT_OPENED, p.ReadDeviceBlock("D1", 1, d))
+        Assert.Equal(PLCComm.RET_NOT_OPENED, p.WriteDeviceBlock("D1", 1, d))
+        Assert.Equal(PLCComm.RET_NOT_OPENED, p.SetBit(dev))
+        Assert.Equal(PLCComm.RET_NOT_OPENED, p.ResetBit(dev))
+        Assert.Equal(PLCComm.RET_NOT_OPENED, p.InverseBit(dev))
+        Assert.Equal(PLCComm.RET_NOT_OPENED, p.ReadDeviceRandom({"D1"}, 1, d))
+        Assert.Equal(PLCComm.RET_NOT_OPENED, p.WriteDeviceRandom({"D1"}, 1, d))
+    End Sub
+
+    <Theory>
+    <InlineData("fins")>
+    <InlineData("hilink")>
+    <InlineData("mckv")>
+    <InlineData("slmp")>
+    Public Sub BadNamesSizesAndShortDataAreRefused(kind As String)
+        Dim p As PLCComm = Open(kind)
+        Dim d(1) As Short
+        Assert.Equal(PLCComm.RET_INVALID_ARGUMENT, p.ReadDeviceBlock("Q1", 1, d))
+        Assert.Equal(PLCComm.RET_INVALID_ARGUMENT, p.WriteDeviceBlock("D1", 0, d))
+        Assert.Equal(PLCComm.RET_INVALID_ARGUMENT, p.ReadDeviceBlock("D1", 3, d))
+        Assert.Equal(PLCComm.RET_INVALID_ARGUMENT, p.SetBit("Q1"))
+        Assert.Equal(PLCComm.RET_INVALID_ARGUMENT, p.ReadDeviceRandom({"D1", "Q1"}, 2, d))
+        Assert.Equal(PLCComm.RET_INVALID_ARGUMENT, p.WriteDeviceRandom({"D1"}, 2, d))
+    End Sub
+
+    ' Blocks take whole words; single bits take bit addresses.
+    <Theory>
+    <InlineData("fins", "D100.03", "D100")>
+    <InlineData("hilink", "DM100.3", "T5")>
+    <InlineData("mckv", "DM100.3", "DM100")>
+    <InlineData("slmp", "D100.3", "D100")>
+    Public Sub WrongDeviceKindIsRefused(kind As String, wordBit As String, notBit As String)
+        Dim p As PLCComm = Open(kind)
+        Dim d(0) As Short
+        Assert.Equal(PLCComm.RET_DEVICE_CODE_ERROR, p.ReadDeviceBlock(wordBit, 1, d))
+        Assert.Equal(PLCComm.RET_DEVICE_CODE_ERROR, p.WriteDeviceBlock(wordBit, 1, d))
+        Assert.NotEqual(0, p.SetBit(notBit))
+    End Sub
+
+    ' Past the end of the device memory the device answers with its own code.
+    <Theory>
+    <InlineData("fins", False, False, "D65535", &H1103)>
+    <InlineData("fins", True, False, "D65535", &H1103)>
+    <InlineData("hilink", False, True, "DM65535", &HE0)>
+    <InlineData("mckv", False, False, "DM16777215", &HC056)>
+    <InlineData("slmp", True, True, "D16777215", &HC056)>
+    Public Sub DeviceErrorCodeIsReturnedAsAPositiveNumber(kind As String, udp As Boolean, ascii As Boolean, device As String, code As Integer)
+        Dim p As PLCComm = Open(kind, udp, ascii)
+        Dim d(1) As Short
+        Assert.Equal(code, p.ReadDeviceBlock(device, 2, d))
+        Assert.Equal(code, p.WriteDeviceBlock(device, 2, d))
+    End Sub
+
+    <Fact>
+    Public Sub PortNobodyListensOnGivesConnectionTimeout()
+        Dim p As PLCComm = Create("fins")
+        p.PortNumber = FreePort()
+        Assert.Equal(PLCComm.RET_CONNECTION_TIMEOUT, p.Open())
+        Assert.False(p.IsOpened())
+    End Sub
+
+    <Fact>
+    Public Sub HostLinkRefusesBinary()
+        Dim p As PLCComm = Create("hilink")
+        p.IsAscii = False
+        Assert.Equal(PLCComm.RET_PARAMETER_ERROR, p.Open())
+        Assert.False(p.IsOpened())
+    End Sub
+
+    ' The MC relay R goes out as X in hex in ASCII frames too, so both framings reach one point.
+    <Theory>
+    <InlineData("mckv", "R01003", "R01000", &H8)>
+    <InlineData("slmp", "X1F", "X10", &H8000)>
+    <InlineData("slmp", "D100.3", "D100", &H8)>
+    Public Sub BinaryAndAsciiReachTheSamePoint(kind As String, device As String, word As String, mask As Integer)
+        Assert.Equal(0, Open(kind, False, False).SetBit(device))
+        Assert.Equal(mask, ReadWord(Open(kind, False, True), word))
+    End Sub
+
+    ' A relay block longer than one request continues at the next channel.
+    <Fact>
+    Public Sub HostLinkRelayBlockContinuesChannelByChannel()
+        Dim p As PLCComm = Open("hilink")
+        Assert.Equal(0, p.SetBit("R100003"))
+        Dim d(1000) As Short
+        Assert.Equal(0, p.ReadDeviceBlock("R00000", 1001, d))
+        Assert.Equal(8, d(1000))
+        d(1000) = 0
+        d(999) = 5
+        Assert.Equal(0, p.WriteDeviceBlock("R00000", 1001, d))
+        Assert.Equal(0, ReadWord(p, "R100000"))
+        Assert.Equal(5, ReadWord(p, "R99900"))
+    End Sub
+End Class
