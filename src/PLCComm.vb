@@ -571,6 +571,28 @@ Public MustInherit Class PLCComm
         Return SeparateDevice(Device, 0, 0, 0)
     End Function
 
+    ''' <summary>ランダムREAD/WRITEを1デバイス毎のブロックREAD/WRITE(1ワード)で行う</summary>
+    ''' <remarks>Elapsed is the sum of the requests. The first failure ends the call with its code;
+    ''' the entries before it are already read or written.</remarks>
+    Friend Function AccessDeviceRandom(ByVal DeviceList As String(), ByVal size As Integer, ByRef data As Short(), ByVal fWrite As Boolean) As Integer
+        Dim buf(0) As Short
+        Dim retc As Integer
+        Dim elapsed As Long = 0
+
+        If Not IsOpened() Then Return RET_NOT_OPENED
+        If DeviceList.Length <> size OrElse size < 1 OrElse data.Length < size Then Return RET_INVALID_ARGUMENT
+
+        For i As Integer = 0 To size - 1
+            buf(0) = data(i)
+            retc = If(fWrite, WriteDeviceBlock(DeviceList(i), 1, buf), ReadDeviceBlock(DeviceList(i), 1, buf))
+            data(i) = buf(0)
+            elapsed += _ComInfo.Elapsed
+            If retc <> 0 Then Exit For
+        Next
+        _ComInfo.Elapsed = elapsed
+        Return retc
+    End Function
+
     ''' <summary>Bufs内容のデータを指定された長さだけ送信する</summary>
     ''' <returns>
     ''' RET_COMPLETED     = 送信データ長のデータ送信に成功した。

@@ -1082,29 +1082,6 @@ Public Class PLC_MCKV
     End Function
 
     ''' <summary>
-    ''' One block request per entry. Elapsed is the sum of the requests, and the first failure
-    ''' ends the call with its code; entries before it are already read or written.
-    ''' </summary>
-    Private Function AccessDeviceRandom(ByVal DeviceList() As String, ByVal size As Integer, ByRef data() As Short, ByVal fWrite As Boolean) As Integer
-        Dim buf(0) As Short
-        Dim RetVal As Integer
-        Dim T1 As Long = 0
-
-        If Not IsOpened() Then Return RET_NOT_OPENED
-        If DeviceList.Length <> size OrElse size < 1 OrElse data.Length < size Then Return RET_INVALID_ARGUMENT
-
-        For i As Integer = 0 To size - 1
-            buf(0) = data(i)
-            RetVal = AccessDeviceBlock(DeviceList(i), 1, buf, fWrite)
-            data(i) = buf(0)
-            T1 += _ComInfo.Elapsed
-            If RetVal <> 0 Then Exit For
-        Next
-        _ComInfo.Elapsed = T1
-        Return RetVal
-    End Function
-
-    ''' <summary>
     ''' Batch read (0401) or write (1401) in word units (subcommand 0000), at most 960 words a
     ''' request. A bit device packs 16 points a word, so the next request starts 16 points on
     ''' per word. A word with a bit suffix ("DM100.3") gives RET_DEVICE_CODE_ERROR.

@@ -503,29 +503,6 @@ Partial Public Class PLC_SLMP
     End Function
 
     ''' <summary>
-    ''' 1デバイス毎にブロック読み出し/書き込みを行う
-    ''' </summary>
-    ''' <remarks>Elapsed is the sum of the requests. The first failure ends the call with its code.</remarks>
-    Private Function AccessDeviceRandom(ByVal DeviceList() As String, ByVal size As Integer, ByRef data() As Short, ByVal fWrite As Boolean) As Integer
-        Dim buf(0) As Short
-        Dim ret As Integer
-        Dim st As Long = 0
-
-        If (Not IsOpened()) Then Return RET_NOT_OPENED
-        If (DeviceList.Length <> size OrElse size < 1 OrElse data.Length < size) Then Return RET_INVALID_ARGUMENT
-
-        For i As Integer = 0 To size - 1
-            buf(0) = data(i)
-            ret = AccessDeviceBlock(DeviceList(i), 1, buf, fWrite)
-            data(i) = buf(0)
-            st += _ComInfo.Elapsed
-            If (ret <> 0) Then Exit For
-        Next
-        _ComInfo.Elapsed = st
-        Return ret
-    End Function
-
-    ''' <summary>
     ''' 一括読み出し(0401)/一括書き込み(1401) ワード単位(サブコマンド0002)
     ''' </summary>
     ''' <remarks>
