@@ -55,8 +55,9 @@ Friend Class HostLink
                     Next
                     reply = String.Join(" ", fields)
                 Case "WRS"
+                    ' T, C, CTH and CTC take the current value.
                     For k As Integer = 0 To CInt(f(2)) - 1
-                        mem.SetWord(prefix, first + 16 * k, Convert.ToInt16(f(3 + k), 16))
+                        mem.SetWord(If(step16 = 1, prefix & "C", prefix), first + 16 * k, Convert.ToInt16(f(3 + k), 16))
                     Next
                     reply = "OK"
                 Case Else

@@ -92,6 +92,17 @@ Public Class RuleTests
         Assert.Equal(mask, ReadWord(Open(kind, False, True), word))
     End Sub
 
+    ' T, C and CTH answer records (contact, current value, setting value); CTHC is sent as CTH.
+    <Fact>
+    Public Sub HostLinkRecordDevicesGiveContactOrValue()
+        Dim p As PLCComm = Open("hilink", True)
+        Assert.Equal(0, p.WriteDeviceRandom({"TC5", "CTHC1", "TM10", "Z1"}, 4, {7S, 100S, -5S, 9S}))
+        Dim d(6) As Short
+        Assert.Equal(0, p.ReadDeviceRandom({"T5", "C3", "TC5", "CTH1", "CTHC1", "CTHS1", "TM10"}, 7, d))
+        Assert.Equal(New Short() {0, 0, 7, 0, 100, 0, -5}, d)
+        Assert.Equal(9, ReadWord(p, "Z1"))
+    End Sub
+
     ' A relay block longer than one request continues at the next channel.
     <Fact>
     Public Sub HostLinkRelayBlockContinuesChannelByChannel()
