@@ -52,10 +52,19 @@ Public Class StandIn
     End Sub
 
     Private Function Serve(port As Integer, readRequest As Func(Of Stream, Byte()), answer As Func(Of Byte(), Boolean, Byte())) As Integer
-        Dim listener As New TcpListener(IPAddress.Loopback, port)
-        listener.Start()
+        Dim listener As TcpListener, udp As UdpClient
+        Do
+            listener = New TcpListener(IPAddress.Loopback, port)
+            listener.Start()
+            Try
+                udp = New UdpClient(New IPEndPoint(IPAddress.Loopback, CType(listener.LocalEndpoint, IPEndPoint).Port))
+                Exit Do
+            Catch ex As SocketException When port = 0
+                ' The free TCP port is taken for UDP: try another one.
+                listener.Stop()
+            End Try
+        Loop
         port = CType(listener.LocalEndpoint, IPEndPoint).Port
-        Dim udp As New UdpClient(New IPEndPoint(IPAddress.Loopback, port))
         AddCloser(AddressOf listener.Stop)
         AddCloser(AddressOf udp.Close)
         Run(Sub()
