@@ -813,6 +813,18 @@ Public MustInherit Class PLCComm
         Return retc
     End Function
 
+    ''' <summary>ビット単位の書き込みデータ1点を送信バッファにセットする</summary>
+    ''' <returns>セットした次の位置</returns>
+    Friend Function SetMC3EPoint(ByVal idx As Integer, ByVal fset As Boolean) As Integer
+        ' ASCII "1"/"0"; binary packs two points a byte, the first in the high nibble.
+        If _ComPrm.fAscii Then
+            _ComInfo.Bufs(idx) = If(fset, AscW("1"c), AscW("0"c))
+        Else
+            _ComInfo.Bufs(idx) = If(fset, &H10, 0)
+        End If
+        Return idx + 1
+    End Function
+
     ''' <summary>受信バッファのidx位置から1ワード(Binary:2byte, ASCII:16進4文字)を取り出す</summary>
     Friend Function GetMC3EWord(ByVal idx As Integer) As Short
         If _ComPrm.fAscii Then

@@ -1143,13 +1143,8 @@ Public Class PLC_MCKV
         Dim sw As Stopwatch = Stopwatch.StartNew()
         idx = MakeMC3EHeader(&H1401, 1)
         idx = SetSendBufForDeviceInfo(idx, dtyp, dnum, btyp.fHex, 1)
-        ' One point: ASCII "1"/"0"; binary packs two points a byte, the first in the high nibble.
-        If IsAscii Then
-            _ComInfo.Bufs(idx) = CByte(If(fset, AscW("1"c), AscW("0"c)))
-        Else
-            _ComInfo.Bufs(idx) = CByte(If(fset, &H10, 0))
-        End If
-        Dim RetVal As Integer = ExchangeMC3E(idx + 1, dataIdx, dataWords)
+        idx = SetMC3EPoint(idx, fset)
+        Dim RetVal As Integer = ExchangeMC3E(idx, dataIdx, dataWords)
         sw.Stop()
         _ComInfo.Elapsed = sw.ElapsedMilliseconds
         Return RetVal
