@@ -95,7 +95,6 @@ Friend Class Mc
         End If
         If endCode <> 0 Then
             ' Error information: the route, command and subcommand of the request.
-            data.Clear()
             data.AddRange(If(Ascii, Text.Encoding.ASCII.GetBytes(route & cmd.ToString("X4") & subcmd.ToString("X4")),
                              routeBytes.Concat(BitConverter.GetBytes(CUShort(cmd))).Concat(BitConverter.GetBytes(CUShort(subcmd)))))
         End If
