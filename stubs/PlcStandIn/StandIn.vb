@@ -101,7 +101,7 @@ Public Class StandIn
     ''' <summary>FINS/TCP: "FINS", a length (high byte first), then that many bytes.</summary>
     Private Shared Function ReadFins(s As Stream) As Byte()
         Dim head As Byte() = ReadBytes(s, 8)
-        Return head.Concat(ReadBytes(s, (head(4) << 24) Or (head(5) << 16) Or (head(6) << 8) Or head(7))).ToArray()
+        Return head.Concat(ReadBytes(s, (CInt(head(4)) << 24) Or (CInt(head(5)) << 16) Or (CInt(head(6)) << 8) Or head(7))).ToArray()
     End Function
 
     ''' <summary>Host link: everything up to and including CR.</summary>
@@ -118,7 +118,7 @@ Public Class StandIn
         Dim head As Byte() = ReadBytes(s, 1)
         If head(0) = &H50 Then
             head = head.Concat(ReadBytes(s, 8)).ToArray()
-            Return head.Concat(ReadBytes(s, head(7) Or (head(8) << 8))).ToArray()
+            Return head.Concat(ReadBytes(s, head(7) Or (CInt(head(8)) << 8))).ToArray()
         End If
         head = head.Concat(ReadBytes(s, 17)).ToArray()
         Return head.Concat(ReadBytes(s, Convert.ToInt32(Text.Encoding.ASCII.GetString(head, 14, 4), 16))).ToArray()

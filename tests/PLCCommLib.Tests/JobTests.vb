@@ -41,11 +41,11 @@ Public Class JobTests
 
     ' Past the per-request limit: FINS 999/996 words, host link 1000 values, MC 960 words.
     <Theory>
-    <InlineData("fins", True, False, "D0", 2500)>
+    <InlineData("fins", False, False, "D0", 2500)>
     <InlineData("hilink", False, True, "DM0", 2500)>
     <InlineData("hilink", True, True, "DM10", 1000)>
     <InlineData("mckv", False, True, "DM0", 2000)>
-    <InlineData("slmp", True, False, "D0", 2000)>
+    <InlineData("slmp", False, False, "D0", 2000)>
     Public Sub BlocksPastTheRequestLimitAreSplit(kind As String, udp As Boolean, ascii As Boolean, device As String, size As Integer)
         Dim p As PLCComm = Open(kind, udp, ascii)
         Dim written As Short() = Enumerable.Range(0, size).Select(Function(i) CShort(i * 13 - 9000)).ToArray()
