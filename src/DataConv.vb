@@ -5,6 +5,13 @@ Option Strict On
 ''' </summary>
 Public Class DataConv
 
+    ''' <summary>
+    ''' Chr, Asc가 128~255를 현재 컬처의 코드페이지로 변환할 수 있도록 인코딩 등록
+    ''' </summary>
+    Shared Sub New()
+        Text.Encoding.RegisterProvider(Text.CodePagesEncodingProvider.Instance)
+    End Sub
+
 #Region "Word정보 <=> 2바이트 정보 변환"
     ''' <summary>
     ''' Word <= 2Byte 변환

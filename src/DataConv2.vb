@@ -7,6 +7,14 @@ Imports System.Text
 ''' </summary>
 <ComClass()>
 Public Class DataConv2
+    ''' <summary>
+    ''' Chr and Asc map codes 128 to 255 through the current culture's code page, whose encoding
+    ''' is only available once this provider is registered.
+    ''' </summary>
+    Shared Sub New()
+        Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
+    End Sub
+
     Public Function Byte2Word(LoByte As Byte, HiByte As Byte) As Int16
         Return ToInt16(New Byte() {LoByte, HiByte}, 0)
     End Function

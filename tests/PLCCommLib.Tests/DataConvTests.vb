@@ -66,10 +66,22 @@ Public Class DataConvTests
         Assert.Equal(&H4142S, w(0))
         Assert.Equal("CD", CStr(c.Word2Ascii(New Short() {&H4142, &H4344}, True, 1)))
         Assert.Equal("AB", CStr(c.Word2Ascii(New Short() {&H4142, 0, &H4344}, True)))
-        ' Too small an array and a character outside one byte are refused with -1.
+        ' Too small an array is refused with -1.
         Dim small(0) As Short
         Assert.Equal(-1, c.Ascii2Word("ABCD", False, 0, small))
-        Assert.Equal(-1, c.Ascii2Word("あ", False, 0, small))
+        ' Bytes of &H80 and more go through the culture's code page: one byte each in 1252; in 932
+        ' "あ" takes two, which is refused with -1.
+        Dim culture As Globalization.CultureInfo = Globalization.CultureInfo.CurrentCulture
+        Try
+            Globalization.CultureInfo.CurrentCulture = Globalization.CultureInfo.InvariantCulture
+            Assert.Equal("A€", CStr(c.Word2Ascii(New Short() {&H4180}, True)))
+            Assert.Equal(1, c.Ascii2Word("é", False, 0, w))
+            Assert.Equal(&HE9S, w(0))
+            Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo("ja-JP")
+            Assert.Equal(-1, c.Ascii2Word("あ", False, 0, small))
+        Finally
+            Globalization.CultureInfo.CurrentCulture = culture
+        End Try
     End Sub
 
     <Theory>
