@@ -31,13 +31,18 @@ Public Class DataConvTests
         Assert.Equal(&H12345678, c.Word2DoubleWord(&H5678S, &H1234S))
         c.DoubleWord2Word(&H8765_4321, lo, hi)
         Assert.Equal({&H4321S, &H8765S}, {lo, hi})
+        ' Known words (low word first), then back: -7.5F is &HC0F00000, Math.PI &H400921FB54442D18.
         c.Single2Word(-7.5F, lo, hi)
+        Assert.Equal({0S, &HC0F0S}, {lo, hi})
         Assert.Equal(-7.5F, c.Word2Single(lo, hi))
         c.Double2Word(Math.PI, w0, w1, w2, w3)
+        Assert.Equal(New Short() {&H2D18, &H5444, &H21FB, &H4009}, {w0, w1, w2, w3})
         Assert.Equal(Math.PI, c.Word2Double(w0, w1, w2, w3))
-        Assert.Equal(1.5F, c.DoubleWord2Single(c.Single2DoubleWord(1.5F)))
-        c.Double2DoubleWord(-1.0E+300, d0, d1)
-        Assert.Equal(-1.0E+300, c.DoubleWord2Double(d0, d1))
+        Assert.Equal(&HBF800000, c.Single2DoubleWord(-1.0F))
+        Assert.Equal(-1.0F, c.DoubleWord2Single(&HBF800000))
+        c.Double2DoubleWord(Math.PI, d0, d1)
+        Assert.Equal({&H54442D18, &H400921FB}, {d0, d1})
+        Assert.Equal(Math.PI, c.DoubleWord2Double(d0, d1))
     End Sub
 
     <Theory>
@@ -65,6 +70,7 @@ Public Class DataConvTests
         Assert.Equal(1, c.Ascii2Word("AB", True, 0, w))
         Assert.Equal(&H4142S, w(0))
         Assert.Equal("CD", CStr(c.Word2Ascii(New Short() {&H4142, &H4344}, True, 1)))
+        Assert.Equal("ABC", CStr(c.Word2Ascii(New Short() {&H4142, &H4344}, True, 0, 3)))
         Assert.Equal("AB", CStr(c.Word2Ascii(New Short() {&H4142, 0, &H4344}, True)))
         ' Too small an array is refused with -1.
         Dim small(0) As Short

@@ -4,17 +4,14 @@ Imports Xunit
 Public Class JobTests
     Inherits StandInTest
 
+    ' One row a path of Open: FINS/TCP with the node exchange, UDP, host link, the MC classes.
     <Theory>
-    <InlineData("fins", False, False)>
-    <InlineData("fins", True, False)>
-    <InlineData("hilink", False, True)>
-    <InlineData("hilink", True, True)>
-    <InlineData("mckv", False, False)>
-    <InlineData("mckv", True, True)>
-    <InlineData("slmp", False, True)>
-    <InlineData("slmp", True, False)>
-    Public Sub OpenAndCloseTheLink(kind As String, udp As Boolean, ascii As Boolean)
-        Dim p As PLCComm = Create(kind, udp, ascii)
+    <InlineData("fins", False)>
+    <InlineData("fins", True)>
+    <InlineData("hilink", False)>
+    <InlineData("mckv", False)>
+    Public Sub OpenAndCloseTheLink(kind As String, udp As Boolean)
+        Dim p As PLCComm = Create(kind, udp)
         Assert.Equal(0, p.Open())
         Assert.True(p.IsOpened())
         Assert.Equal(0, p.Close())
@@ -39,13 +36,17 @@ Public Class JobTests
         Assert.Equal(written, read)
     End Sub
 
-    ' Past the per-request limit: FINS 999/996 words, host link 1000 values, MC 960 words.
+    ' Past the per-request limit: FINS 999/996 words, host link 1000 values, MC 960 words; on bit
+    ' devices each word is 16 points.
     <Theory>
     <InlineData("fins", False, False, "D0", 2500)>
     <InlineData("hilink", False, True, "DM0", 2500)>
     <InlineData("hilink", True, True, "DM10", 1000)>
+    <InlineData("hilink", False, True, "B0", 1001)>
     <InlineData("mckv", False, True, "DM0", 2000)>
+    <InlineData("mckv", False, False, "MR0", 1000)>
     <InlineData("slmp", False, False, "D0", 2000)>
+    <InlineData("slmp", True, True, "B0", 1000)>
     Public Sub BlocksPastTheRequestLimitAreSplit(kind As String, udp As Boolean, ascii As Boolean, device As String, size As Integer)
         Dim p As PLCComm = Open(kind, udp, ascii)
         Dim written As Short() = Enumerable.Range(0, size).Select(Function(i) CShort(i * 13 - 9000)).ToArray()
@@ -54,7 +55,7 @@ Public Class JobTests
         Assert.Equal(0, p.ReadDeviceBlock(device, size, read))
         Assert.Equal(written, read)
         ' The last word stands where a single request puts it.
-        Assert.Equal(written(size - 1) And &HFFFF, ReadWord(p, p.RemakeDevice(device, size - 1)))
+        Assert.Equal(written(size - 1) And &HFFFF, ReadWord(p, p.RemakeDeviceWord(device, size - 1)))
     End Sub
 
     <Theory>
@@ -73,22 +74,26 @@ Public Class JobTests
     <InlineData("slmp", False, False, "LSTS3", "LSTS0", &H8)>
     Public Sub SetInverseAndResetChangeExactlyThatPoint(kind As String, udp As Boolean, ascii As Boolean, device As String, word As String, mask As Integer)
         Dim p As PLCComm = Open(kind, udp, ascii)
+        ' Every other bit of the word is set and must stay set.
+        Dim others As Integer = Not mask And &H7FFF
+        Assert.Equal(0, p.WriteDeviceBlock(word, 1, {CShort(others)}))
         Assert.Equal(0, p.SetBit(device))
-        Assert.Equal(mask, ReadWord(p, word))
+        Assert.Equal(others Or mask, ReadWord(p, word))
         Assert.Equal(0, p.InverseBit(device))
-        Assert.Equal(0, ReadWord(p, word))
+        Assert.Equal(others, ReadWord(p, word))
         Assert.Equal(0, p.InverseBit(device))
-        Assert.Equal(mask, ReadWord(p, word))
+        Assert.Equal(others Or mask, ReadWord(p, word))
         Assert.Equal(0, p.ResetBit(device))
-        Assert.Equal(0, ReadWord(p, word))
+        Assert.Equal(others, ReadWord(p, word))
     End Sub
 
+    ' DM100 and EM100 share a row: EM goes out as D past 100000, never onto DM.
     <Theory>
     <InlineData("fins", False, False, "D100", "H5", "TN3")>
     <InlineData("fins", True, False, "TN7", "CN7", "E3_100")>
     <InlineData("hilink", False, True, "DM100", "W1F", "TC5")>
     <InlineData("mckv", False, False, "DM100", "W1F", "TC5")>
-    <InlineData("mckv", True, True, "DM100", "W1F", "CC5")>
+    <InlineData("mckv", True, True, "DM100", "EM100", "CC5")>
     <InlineData("slmp", False, False, "D100", "W1A", "ZR100")>
     <InlineData("slmp", True, True, "D100", "W1A", "ZR100")>
     Public Sub WriteRandomThenReadItBack(kind As String, udp As Boolean, ascii As Boolean, d1 As String, d2 As String, d3 As String)

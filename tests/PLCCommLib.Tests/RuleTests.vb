@@ -38,18 +38,19 @@ Public Class RuleTests
         Assert.Equal(PLCComm.RET_INVALID_ARGUMENT, p.WriteDeviceRandom({"D1"}, 2, d))
     End Sub
 
-    ' Blocks take whole words; single bits take bit addresses.
+    ' Blocks take whole words; single bits take bit addresses. A word without a bit is refused by
+    ' SetBit: FINS and host link as the wrong kind, the MC classes as an invalid argument.
     <Theory>
-    <InlineData("fins", "D100.03", "D100")>
-    <InlineData("hilink", "DM100.3", "T5")>
-    <InlineData("mckv", "DM100.3", "DM100")>
-    <InlineData("slmp", "D100.3", "D100")>
-    Public Sub WrongDeviceKindIsRefused(kind As String, wordBit As String, notBit As String)
+    <InlineData("fins", "D100.03", "D100", PLCComm.RET_DEVICE_CODE_ERROR)>
+    <InlineData("hilink", "DM100.3", "T5", PLCComm.RET_DEVICE_CODE_ERROR)>
+    <InlineData("mckv", "DM100.3", "DM100", PLCComm.RET_INVALID_ARGUMENT)>
+    <InlineData("slmp", "D100.3", "D100", PLCComm.RET_INVALID_ARGUMENT)>
+    Public Sub WrongDeviceKindIsRefused(kind As String, wordBit As String, notBit As String, setBitCode As Integer)
         Dim p As PLCComm = Open(kind)
         Dim d(0) As Short
         Assert.Equal(PLCComm.RET_DEVICE_CODE_ERROR, p.ReadDeviceBlock(wordBit, 1, d))
         Assert.Equal(PLCComm.RET_DEVICE_CODE_ERROR, p.WriteDeviceBlock(wordBit, 1, d))
-        Assert.NotEqual(0, p.SetBit(notBit))
+        Assert.Equal(setBitCode, p.SetBit(notBit))
     End Sub
 
     ' Past the end of the device memory the device answers with its own code.
@@ -82,9 +83,12 @@ Public Class RuleTests
         Assert.False(p.IsOpened())
     End Sub
 
-    ' The MC relay R goes out as X in hex in ASCII frames too, so both framings reach one point.
+    ' The MC relay R goes out as X in hex in ASCII frames too, EM as D past 100000 and ZR in hex,
+    ' so both framings reach one point.
     <Theory>
     <InlineData("mckv", "R01003", "R01000", &H8)>
+    <InlineData("mckv", "EM100.3", "EM100", &H8)>
+    <InlineData("slmp", "ZR100.3", "ZR100", &H8)>
     <InlineData("slmp", "X1F", "X10", &H8000)>
     <InlineData("slmp", "D100.3", "D100", &H8)>
     Public Sub BinaryAndAsciiReachTheSamePoint(kind As String, device As String, word As String, mask As Integer)
