@@ -482,7 +482,7 @@ Public MustInherit Class PLCComm
             _ComInfo.ManEvt = New ManualResetEvent(False)
             Try
                 _ComInfo.ManEvt.Reset()
-                _ComInfo.Sock.BeginConnect(IPAddress, PortNumber, New AsyncCallback(AddressOf ConnectionCallback), Nothing)
+                _ComInfo.Sock.BeginConnect(IPAddress, PortNumber, New AsyncCallback(AddressOf ConnectionCallback), _ComInfo.ManEvt)
                 ' The callback signals the event when the connect attempt finishes, whether it
                 ' succeeded or failed. A signalled event alone therefore proves nothing, so
                 ' Connected is checked too. Both a wait timeout and a failed connect return
@@ -530,11 +530,12 @@ Public MustInherit Class PLCComm
 
     ''' <summary>非同期接続の完了を表すコールバック</summary>
     Private Sub ConnectionCallback(ByVal result As IAsyncResult)
-        ' The callback can still run after Open has given up and released the event, so it only
-        ' signals an event that is still held.
-        If Not _ComInfo.ManEvt Is Nothing Then
-            _ComInfo.ManEvt.Set()
-        End If
+        ' The callback can still run after Open has given up and closed the event, so it signals
+        ' the event of its own attempt and ignores one that is already closed.
+        Try
+            CType(result.AsyncState, ManualResetEvent).Set()
+        Catch ex As ObjectDisposedException
+        End Try
     End Sub
 
 
