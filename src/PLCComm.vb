@@ -508,9 +508,16 @@ Public MustInherit Class PLCComm
         Else
             _ComInfo.Sock = New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
             ' Bind port 0 lets the system choose the local port. Connecting the UDP socket fixes
-            ' the default peer, so Send and Receive need no endpoint.
-            _ComInfo.Sock.Bind(New IPEndPoint(System.Net.IPAddress.Any, BindPort))
-            _ComInfo.Sock.Connect(IPAddress, PortNumber)
+            ' the default peer, so Send and Receive need no endpoint. A bind port in use fails the
+            ' same way as a TCP connect, and the socket is released.
+            Try
+                _ComInfo.Sock.Bind(New IPEndPoint(System.Net.IPAddress.Any, BindPort))
+                _ComInfo.Sock.Connect(IPAddress, PortNumber)
+            Catch ex As Exception
+                _ComInfo.Sock.Close()
+                _ComInfo.Sock = Nothing
+                Return RET_CONNECTION_TIMEOUT
+            End Try
         End If
 
         ' Timeouts are applied here for both TCP and UDP, so each later Send or Receive blocks for

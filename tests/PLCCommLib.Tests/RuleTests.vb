@@ -67,12 +67,19 @@ Public Class RuleTests
         Assert.Equal(code, p.WriteDeviceBlock(device, 2, d))
     End Sub
 
+    ' A TCP port nobody listens on, or a UDP bind port that is taken, fails Open with its code.
     <Fact>
     Public Sub PortNobodyListensOnGivesConnectionTimeout()
         Dim p As PLCComm = Create("fins")
         p.PortNumber = FreePort()
         Assert.Equal(PLCComm.RET_CONNECTION_TIMEOUT, p.Open())
         Assert.False(p.IsOpened())
+        Using taken As New Net.Sockets.UdpClient(0)
+            p.IsUdp = True
+            p.BindPort = CType(taken.Client.LocalEndPoint, Net.IPEndPoint).Port
+            Assert.Equal(PLCComm.RET_CONNECTION_TIMEOUT, p.Open())
+            Assert.False(p.IsOpened())
+        End Using
     End Sub
 
     <Fact>
