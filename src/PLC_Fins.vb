@@ -1025,9 +1025,10 @@ Public Class PLC_Fins
             Return ""
         End If
         '****ビット型のときは、オフセット数をビット単位へ変換
-        If DevTyp < 100 Then
+        If DevTyp < 100 AndAlso DevTyp <> 4 AndAlso DevTyp <> 5 Then
             ' For bit addresses, RemakeDevice shifts by bits. A word offset is therefore
-            ' scaled by DEV_BIT_E8 so the same bit of a later word is returned.
+            ' scaled by DEV_BIT_E8 so the same bit of a later word is returned. Timer and
+            ' counter flags (types 4 and 5) are shifted directly, as RemakeDevice does.
             Offset = Offset * DEV_BIT_E8
         End If
         Return RemakeDevice(DevTyp, DevNo, BitNo, Offset)

@@ -147,6 +147,7 @@ Public Class JobTests
     <InlineData("fins", "W10.03", 14, "W011.01", "W024.03", "W010")>
     <InlineData("fins", "D100.15", 1, "D00101.00", "D00101.15", "D00100")>
     <InlineData("fins", "0100.03", 0, "0100.03", "0100.03", "0100")>
+    <InlineData("fins", "T0005", 1, "TS0006", "TS0006", "TS0005")>
     <InlineData("hilink", "R01203", 14, "R01301", "R02603", "R01200")>
     <InlineData("hilink", "DM100.3", 13, "DM00101.0", "DM00101.0", "DM00100")>
     <InlineData("mckv", "MR1007", 9, "MR01100", "MR01907", "MR01000")>
