@@ -998,7 +998,8 @@ Public Class PLC_Fins
         Dim DevTyp, DevNum, BitNum As Integer
 
         If SeparateDevice(Device, DevTyp, DevNum, BitNum) Then
-            If BitNum = -1 Then
+            ' Timer and counter flags (types 4 and 5) are byte devices, which block reads refuse.
+            If BitNum = -1 AndAlso DevTyp >= 100 Then
                 Return True
             End If
         End If
