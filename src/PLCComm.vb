@@ -560,6 +560,7 @@ Public MustInherit Class PLCComm
             If _ComInfo.fLog Then SaveLoggingData(1, 0)
         End If
 
+        If Not _ComInfo.ManEvt Is Nothing Then _ComInfo.ManEvt.Close()
         _ComInfo.ManEvt = Nothing
         _ComInfo.fOpened = False
 
