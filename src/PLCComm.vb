@@ -18,6 +18,12 @@ Public MustInherit Class PLCComm
     ''' <summary>送受信用バッファサイズ(byte)</summary>
     Friend Const DEF_BUFF_SIZE As Integer = &H2000
 
+    ''' <summary>1ワードのビット数</summary>
+    Friend Const BITS_PER_WORD As Integer = 16
+
+    ''' <summary>ワード内のビット番号の最大値(ビットマスク)</summary>
+    Friend Const MAX_BIT_NUMBER As Integer = 15
+
     ''' <summary>処理が正常完了した場合のリターン値</summary>
     Public Const RET_COMPLETED As Integer = &H00
 

@@ -2,12 +2,8 @@
 Public Class PLC_Fins
     Inherits PLCComm
 
-    ''' <summary>ビット番号の最大値(ビットマスク)</summary>
-    Private Const DEV_BIT_E7 As Integer = 15
-    ''' <summary>1ワードのビット数</summary>
-    Private Const DEV_BIT_E8 As Integer = 16
     ''' <summary>EMバンク番号の最大値(E0～E18)</summary>
-    Private Const DEV_BIT_E10 As Integer = &H18
+    Private Const MAX_EM_BANK As Integer = &H18
     ''' <summary>ワードデバイスのタイプ(ビットタイプ + 100)</summary>
     Private Const DEV_WORD_W As Integer = 101
     Private Const DEV_WORD_H As Integer = 102
@@ -424,7 +420,7 @@ Public Class PLC_Fins
         ' the total covers both requests.
         elapse = _ComInfo.Elapsed
         'ビットフラグを作る
-        BitMsk = 1S << (CShort(BitNum) And DEV_BIT_E7)
+        BitMsk = 1S << (CShort(BitNum) And MAX_BIT_NUMBER)
         ' The read and the write are separate requests. The new value depends on the bit as it
         ' was at read time.
         If (data(0) And BitMsk) = 0 Then
@@ -741,7 +737,7 @@ Public Class PLC_Fins
         End With
         Lst.Add(wkDvcInfo)
 
-        For idx As Integer = 0 To DEV_BIT_E10
+        For idx As Integer = 0 To MAX_EM_BANK
             wkDvcInfo = New DeviceInformation
             ' Bank names use hex digits, so bank 10 is listed as EA with ComName EA_. This
             ' matches the hex bank number that SeparateDevice parses before the underscore.
@@ -898,7 +894,7 @@ Public Class PLC_Fins
                         Case 2
                             '****バンク設定
                             Dim BankNo As Integer = Integer.Parse(wkArry(0).Substring(1), System.Globalization.NumberStyles.HexNumber)
-                            If BankNo >= 0 AndAlso BankNo <= DEV_BIT_E10 Then
+                            If BankNo >= 0 AndAlso BankNo <= MAX_EM_BANK Then
                                 If fBit Then
                                     DevTyp = 8 + BankNo
                                     DevNum = Integer.Parse(wkArry(1))
@@ -939,7 +935,7 @@ Public Class PLC_Fins
                 End If
             ElseIf 0 <= DevTyp AndAlso DevTyp <= 32 Then
                 '*ビットNoの範囲をチェック
-                If BitNum < 0 OrElse BitNum > DEV_BIT_E7 Then
+                If BitNum < 0 OrElse BitNum > MAX_BIT_NUMBER Then
                 Else
                     Return True
                 End If
@@ -1028,9 +1024,9 @@ Public Class PLC_Fins
         '****ビット型のときは、オフセット数をビット単位へ変換
         If DevTyp < 100 AndAlso DevTyp <> 4 AndAlso DevTyp <> 5 Then
             ' For bit addresses, RemakeDevice shifts by bits. A word offset is therefore
-            ' scaled by DEV_BIT_E8 so the same bit of a later word is returned. Timer and
+            ' scaled by BITS_PER_WORD so the same bit of a later word is returned. Timer and
             ' counter flags (types 4 and 5) are shifted directly, as RemakeDevice does.
-            Offset = Offset * DEV_BIT_E8
+            Offset = Offset * BITS_PER_WORD
         End If
         Return RemakeDevice(DevTyp, DevNo, BitNo, Offset)
     End Function
@@ -1190,7 +1186,7 @@ Public Class PLC_Fins
         ' Only real bit addresses carry a bit number. Word types and the timer and counter
         ' flags send 0 in this byte.
         If typ < 100 And typ <> 4 And typ <> 5 Then
-            _ComInfo.Bufs(idx) = CByte(bit And DEV_BIT_E7)
+            _ComInfo.Bufs(idx) = CByte(bit And MAX_BIT_NUMBER)
         Else
             _ComInfo.Bufs(idx) = CByte(0)
         End If
@@ -1437,12 +1433,12 @@ Public Class PLC_Fins
                 ' Here the offset counts bits. It is split into whole words and a remaining
                 ' bit, and the words are then added to DevNum.
                 dvnum = BitNum + Offset
-                bitno = dvnum Mod DEV_BIT_E8
-                dvnum = dvnum \ DEV_BIT_E8
+                bitno = dvnum Mod BITS_PER_WORD
+                dvnum = dvnum \ BITS_PER_WORD
                 'Offsetがマイナス方向の処理   Offset=-5の時、dvnum=-1 bitnoが11に変換
                 If bitno < 0 Then
                     dvnum = dvnum - 1
-                    bitno = bitno + DEV_BIT_E8
+                    bitno = bitno + BITS_PER_WORD
                 End If
                 dvnum = dvnum + DevNum
                 If dvnum < 0 Then
