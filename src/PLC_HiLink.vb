@@ -22,6 +22,11 @@
     Private Const DEV_AT As Integer = 25
     Private Const DEV_CM As Integer = 26
 
+    ''' <summary>Terminator of every command (CR)</summary>
+    Private Const CR As Byte = &HD
+    ''' <summary>Length of one "c,hhhh,hhhh " record that RDS gives for T, C, CTH and CTC</summary>
+    Private Const RECORD_LENGTH As Integer = 12
+
     '-----------------------------------------------------------------------------
     ' Compatible Series : Keyence KV-7000, KV-8000, KV-NC#H ...
     '-----------------------------------------------------------------------------
@@ -303,9 +308,9 @@
             ' received bytes.
             Select Case DevTyp
                 Case 13, 16, 19, 22
-                    ' One value per DEV_Z bytes. The check compares against the length with the
-                    ' last byte already removed.
-                    If res < (lng * DEV_Z) Then
+                    ' One value per RECORD_LENGTH bytes. The check compares against the length with
+                    ' the last byte already removed.
+                    If res < (lng * RECORD_LENGTH) Then
                         sw.Stop()               ' Stop time monitoring
                         _ComInfo.Elapsed = sw.ElapsedMilliseconds
                         ReadDeviceBlock = RET_RECV_LENGTH_ERROR
@@ -319,12 +324,12 @@
                         ' and "0" gives 0.
                         data(poi) = CShort(CStr(Chr(_ComInfo.Bufr(i))))
                         poi += 1
-                        i += DEV_Z
+                        i += RECORD_LENGTH
                     Next
                 ' For these types, four hex characters are taken from each field starting at
-                ' offset 2, and the stride is DEV_Z.
+                ' offset 2, and the stride is RECORD_LENGTH.
                 Case 20, 23
-                    If res < (lng * DEV_Z) Then
+                    If res < (lng * RECORD_LENGTH) Then
                         sw.Stop()               ' Stop time monitoring
                         _ComInfo.Elapsed = sw.ElapsedMilliseconds
                         ReadDeviceBlock = RET_RECV_LENGTH_ERROR
@@ -338,12 +343,12 @@
                         ' reads as -1 rather than overflowing.
                         data(poi) = Short.Parse(Chr(_ComInfo.Bufr(i + 0)) + Chr(_ComInfo.Bufr(i + 1)) + Chr(_ComInfo.Bufr(i + 2)) + Chr(_ComInfo.Bufr(i + 3)), Globalization.NumberStyles.HexNumber)
                         poi += 1
-                        i += DEV_Z
+                        i += RECORD_LENGTH
                     Next
                 ' Same as above but starting at offset 7 in each field. Only four hex characters
                 ' are taken even though the field is wider.
                 Case 21, 24
-                    If res < (lng * DEV_Z) Then
+                    If res < (lng * RECORD_LENGTH) Then
                         sw.Stop()               ' Stop time monitoring
                         _ComInfo.Elapsed = sw.ElapsedMilliseconds
                         ReadDeviceBlock = RET_RECV_LENGTH_ERROR
@@ -354,7 +359,7 @@
                     For lp = 0 To lng - 1
                         data(poi) = Short.Parse(Chr(_ComInfo.Bufr(i + 0)) + Chr(_ComInfo.Bufr(i + 1)) + Chr(_ComInfo.Bufr(i + 2)) + Chr(_ComInfo.Bufr(i + 3)), Globalization.NumberStyles.HexNumber)
                         poi += 1
-                        i += DEV_Z
+                        i += RECORD_LENGTH
                     Next
                 ' Every other type returns four hex characters plus one separator per value. For
                 ' example, lng = 3 needs at least 15 bytes, with values at offsets 0, 5 and 10.
@@ -387,7 +392,7 @@
                 '----------------------------------------------------------------------------
                 ' Accessing one bit-device (B, VB: hexadecimal, 16 points a word)
                 '----------------------------------------------------------------------------
-                DevNum += lng * DEV_C
+                DevNum += lng * BITS_PER_WORD
             Else
                 '----------------------------------------------------------------------------
                 ' Accessing one channel (R, MR, LR, CR: channel*100+bit, one word a channel)
@@ -395,8 +400,8 @@
                 DevNum += lng * 100
             End If
             ' The next chunk's start address has already been advanced above. Word devices and
-            ' T/C/CTH/CTC step by the count read, B and VB by lng * DEV_C, and the relays by lng
-            ' channels.
+            ' T/C/CTH/CTC step by the count read, B and VB by lng * BITS_PER_WORD, and the relays
+            ' by lng channels.
             size -= lng
         Loop
         ' Elapsed covers all chunks of this call, measured from before the first send.
@@ -537,7 +542,7 @@
                 '----------------------------------------------------------------------------
                 ' Accessing one bit-device (B, VB: hexadecimal, 16 points a word)
                 '----------------------------------------------------------------------------
-                DevNum += lng * DEV_C
+                DevNum += lng * BITS_PER_WORD
             Else
                 '----------------------------------------------------------------------------
                 ' Accessing one channel (R, MR, LR, CR: channel*100+bit, one word a channel)
@@ -611,9 +616,9 @@
 
             ' The read's time is saved here because WriteDeviceBlock overwrites _ComInfo.Elapsed.
             elapsed = _ComInfo.Elapsed
-            ' BitNum is masked with DEV_TS, the same limit SeparateDevice checks bit numbers
+            ' BitNum is masked with MAX_BIT_NUMBER, the same limit SeparateDevice checks bit numbers
             ' against. For "DM100.3" low is 1 << 3 = 8.
-            low = CShort(1) << (CShort(BitNum) And DEV_TS)
+            low = CShort(1) << (CShort(BitNum) And MAX_BIT_NUMBER)
             ' The OR leaves all other bits of the word as read. For the top bit, low is negative
             ' as a Short, and the OR still sets only that bit.
             data(0) = CShort(data(0) Or low)
@@ -681,7 +686,7 @@
             ' The read time is kept so that the total reported after the write includes it.
             elapsed = _ComInfo.Elapsed
             ' Example: for bit 3, low = 8, and after Not it has every bit set except bit 3.
-            low = CShort(1) << (CShort(BitNum) And DEV_TS)
+            low = CShort(1) << (CShort(BitNum) And MAX_BIT_NUMBER)
             low = CShort(Not low)
             ' The AND clears only the chosen bit and keeps the others as read.
             data(0) = CShort(data(0) And low)
@@ -755,7 +760,7 @@
                     dev = RemakeDevice(DevTyp, (DevNum And &HFFFFFFF0), BitNum, 0)         ' Make the device name which has been cut off last 4bit
                     ' Example: B12A reads the word at B120, and bit 10 (hex A) is tested. BitNum
                     ' is reused from here on as the bit index.
-                    BitNum = DevNum And DEV_TS
+                    BitNum = DevNum And MAX_BIT_NUMBER
                     '----------------------------------------------------------------------------
             End Select
 
@@ -769,7 +774,7 @@
             elapsed = _ComInfo.Elapsed
             ' The mask uses the same limit as SetBit and ResetBit, so all three agree on which bit
             ' a number means.
-            low = CShort(1) << (CShort(BitNum) And DEV_TS)
+            low = CShort(1) << (CShort(BitNum) And MAX_BIT_NUMBER)
             ' A clear bit is set and a set bit is cleared. The decision uses the value as it was
             ' when read.
             If (data(0) And low) = 0 Then
@@ -800,7 +805,7 @@
             End If
 
             elapsed = _ComInfo.Elapsed
-            low = CShort(1) << (CShort(BitNum) And DEV_TS)
+            low = CShort(1) << (CShort(BitNum) And MAX_BIT_NUMBER)
             ' XOR flips only the chosen bit. For example, 0x0009 XOR 8 gives 0x0001.
             data(0) = CShort(data(0) Xor low)
             InverseBit = WriteDeviceBlock(dev, 1, data)
@@ -1253,12 +1258,12 @@
                 ' The bit-number rules depend on the type group. The type lists here must match
                 ' JudgeDeviceType and GetAvailableDeviceInfo.
                 Select Case DevTyp
-                    ' These word types accept an optional ".bit" suffix from 0 to DEV_TS. For
-                    ' example, "DM100.3" gives BitNum 3.
+                    ' These word types accept an optional ".bit" suffix from 0 to MAX_BIT_NUMBER.
+                    ' For example, "DM100.3" gives BitNum 3.
                     Case 6 To DEV_TM, DEV_CM, 27
                         If bitnm Then
                             BitNum = Integer.Parse(name(1))
-                            If BitNum < 0 OrElse BitNum > DEV_TS Then Return False
+                            If BitNum < 0 OrElse BitNum > MAX_BIT_NUMBER Then Return False
                         Else
                             BitNum = -1
                         End If
@@ -1275,7 +1280,7 @@
                             Return True
                         End If
                     ' Bit devices take no suffix. For R, MR, LR and CR the last two decimal digits
-                    ' are the bit within the word, so a value above DEV_TS is rejected. For
+                    ' are the bit within the word, so a value above MAX_BIT_NUMBER is rejected. For
                     ' example, R01299 fails.
                     Case Else
                         If bitnm Then
@@ -1287,7 +1292,7 @@
                                     DevTyp = 4 Then
                                 Dim BitNumTmp As Integer = DevNum Mod 100
                                 If BitNumTmp < 0 OrElse _
-                                        BitNumTmp > DEV_TS Then
+                                        BitNumTmp > MAX_BIT_NUMBER Then
                                     Return False
                                 End If
                             End If
@@ -1398,7 +1403,7 @@
                     '-----------------------------------------------------------------------------
                     ' Other bit-devices : the last 4 bits must be 0
                     '-----------------------------------------------------------------------------
-                    If (DevNum And DEV_TS) = 0 Then Return True
+                    If (DevNum And MAX_BIT_NUMBER) = 0 Then Return True
             End Select
         End If
         Return False
@@ -1428,8 +1433,8 @@
     End Function
 
     ''' <summary>
-    ''' Like RemakeDevice, but Offset always counts words. For bit devices it is scaled by DEV_C
-    ''' before the move.
+    ''' Like RemakeDevice, but Offset always counts words. For bit devices it is scaled by
+    ''' BITS_PER_WORD before the move.
     ''' </summary>
     Public Overrides Function RemakeDeviceWord(ByVal Device As String, ByVal Offset As Integer) As String
         '-----------------------------------------------------------------------------
@@ -1450,7 +1455,7 @@
         If dtp.fBitDev Then
             ' Without this scaling, a bit device would move by Offset single bits instead of
             ' Offset words.
-            Offset *= DEV_C
+            Offset *= BITS_PER_WORD
         End If
         RemakeDeviceWord = RemakeDevice(DevTyp, DevNum, BitNum, Offset)
     End Function
@@ -1557,7 +1562,7 @@
             Case 11
                 wLen = 512
             Case 12
-                wLen = DEV_Z
+                wLen = 12
             Case 13, 14, 15, 16, 17, 18
                 wLen = 120
             Case 19, 20, 21
@@ -1655,14 +1660,14 @@
     End Function
 
     ''' <summary>
-    ''' Every command goes out through here. It appends one terminator byte (DEV_T) after the last
+    ''' Every command goes out through here. It appends one terminator byte (CR) after the last
     ''' written byte, so length must be the exact end index returned by the SetSendBuf functions.
     ''' </summary>
     Friend Overrides Function SendData(ByVal length As Integer) As Integer
         '-----------------------------------------------------------------------------
         ' Write the separator code to the end of the send data
         '-----------------------------------------------------------------------------
-        _ComInfo.Bufs(length) = DEV_T
+        _ComInfo.Bufs(length) = CR
         ' The terminator is counted in the length passed to the base send.
         length += 1
         Return MyBase.SendData(length)
@@ -1800,19 +1805,19 @@
                     bit = DevNum Mod 100
                     ' A number whose last two digits are not a valid bit cannot be moved and gives
                     ' "".
-                    If bit < 0 OrElse bit > DEV_TS Then Return ""
+                    If bit < 0 OrElse bit > MAX_BIT_NUMBER Then Return ""
                     bit += Offset
-                    ' Any carry that passes DEV_TS moves up one word and takes DEV_C off the bit.
-                    ' A large Offset loops once per word crossed.
-                    Do While bit > DEV_TS
+                    ' Any carry that passes MAX_BIT_NUMBER moves up one word and takes BITS_PER_WORD
+                    ' off the bit. A large Offset loops once per word crossed.
+                    Do While bit > MAX_BIT_NUMBER
                         num += 1
-                        bit -= DEV_C
+                        bit -= BITS_PER_WORD
                     Loop
                     ' A negative bit borrows from the word number in the same way. If num goes
                     ' negative, the check below returns "".
                     Do While bit < 0
                         num -= 1
-                        bit += DEV_C
+                        bit += BITS_PER_WORD
                     Loop
                     ret = num * 100 + bit
                 Case Else
@@ -1894,13 +1899,13 @@
             '-----------------------------------------------------------------------------
         Else
             '-----------------------------------------------------------------------------
-            d = (BitNum + Offset) \ DEV_C
+            d = (BitNum + Offset) \ BITS_PER_WORD
             ' VB "\" and Mod truncate toward zero, so a negative sum gives a negative remainder.
             ' The fix-up below borrows one word so that i is a valid bit index.
-            i = (BitNum + Offset) Mod DEV_C
+            i = (BitNum + Offset) Mod BITS_PER_WORD
             If i < 0 Then
                 d -= 1
-                i += DEV_C
+                i += BITS_PER_WORD
             End If
             ' The carry is added to the word number only after the remainder is settled. For
             ' example, DM100.3 with a positive Offset that passes the top bit gives DM101 and a
