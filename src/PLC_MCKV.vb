@@ -316,8 +316,8 @@ Public Class PLC_MCKV
                     Dev = RemakeDevice(dtyp, (dnum \ 100) * 100, bitn, 0)
                     bitn = dnum Mod 100
                 Case Else
-                    Dev = RemakeDevice(dtyp, dnum And (Not &HF), bitn, 0)
-                    bitn = dnum And &HF
+                    Dev = RemakeDevice(dtyp, dnum And (Not MAX_BIT_NUMBER), bitn, 0)
+                    bitn = dnum And MAX_BIT_NUMBER
             End Select
 
             RetVal = ReadDeviceBlock(Dev, 1, WordData)
@@ -595,7 +595,7 @@ Public Class PLC_MCKV
                 Case 6 To DEV_W, 26
                     If fBitOK = True Then
                         BitNum = Integer.Parse(sary(1))
-                        If BitNum < 0 Or BitNum > &HF Then Return False
+                        If BitNum < 0 Or BitNum > MAX_BIT_NUMBER Then Return False
                     Else
                         BitNum = -1
                     End If
@@ -617,12 +617,12 @@ Public Class PLC_MCKV
 
                         Dim bn As Integer
                         bn = DevNum Mod 100
-                        If bn < 0 OrElse bn > 15 Then Return False
+                        If bn < 0 OrElse bn > MAX_BIT_NUMBER Then Return False
 
-                        ' With fCom the word part is scaled by DEV_C and the bit is ORed into the
-                        ' low bits, so word and bit are packed into one number. The public
+                        ' With fCom the word part is scaled by BITS_PER_WORD and the bit is ORed into
+                        ' the low bits, so word and bit are packed into one number. The public
                         ' overload always passes False.
-                        If fCom = True Then DevNum = ((DevNum \ 100) * DEV_C) Or bn
+                        If fCom = True Then DevNum = ((DevNum \ 100) * BITS_PER_WORD) Or bn
                     End If
 
                     BitNum = -1
@@ -684,7 +684,7 @@ Public Class PLC_MCKV
                 If dnum Mod 100 <> 0 Then Return False
                 Return True
             Case Else
-                If (dnum And &HF) <> 0 Then Return False
+                If (dnum And MAX_BIT_NUMBER) <> 0 Then Return False
                 Return True
         End Select
 
@@ -707,9 +707,9 @@ Public Class PLC_MCKV
 
         If Not SeparateDevice(Device, dtyp, dnum, bitn) Then Return ""
 
-        ' Offset counts words. For bit devices it is scaled by DEV_C so RemakeDevice moves by
-        ' whole words of bits, not single bits.
-        If JudgeDeviceType(dtyp, dnum, bitn).fBitDev = True Then Offset *= DEV_C
+        ' Offset counts words. For bit devices it is scaled by BITS_PER_WORD so RemakeDevice moves
+        ' by whole words of bits, not single bits.
+        If JudgeDeviceType(dtyp, dnum, bitn).fBitDev = True Then Offset *= BITS_PER_WORD
 
         Return RemakeDevice(dtyp, dnum, bitn, Offset)
     End Function
@@ -727,7 +727,7 @@ Public Class PLC_MCKV
                 Case 0, 2, 3, 4
                     dnum = (dnum \ 100) * 100
                 Case Else
-                    dnum = dnum And (Not &HF)
+                    dnum = dnum And (Not MAX_BIT_NUMBER)
             End Select
         Else
             bitn = -1
@@ -849,7 +849,7 @@ Public Class PLC_MCKV
                 Case 0, 2, 3, 4   ' 10進n00の形式
                     rnum = DevNum \ 100
                     rbt = DevNum Mod 100
-                    If rbt < 0 OrElse rbt > &HF Then
+                    If rbt < 0 OrElse rbt > MAX_BIT_NUMBER Then
                         Return ""
                     End If
 
@@ -857,14 +857,14 @@ Public Class PLC_MCKV
                     ' borrows below 0 step to the previous hundred, so the bit part stays in n00
                     ' form.
                     rbt = rbt + Offset
-                    Do While rbt > &HF
+                    Do While rbt > MAX_BIT_NUMBER
                         rnum = rnum + 1
-                        rbt = rbt - DEV_C
+                        rbt = rbt - BITS_PER_WORD
                     Loop
 
                     Do While rbt < 0
                         rnum = rnum - 1
-                        rbt = rbt + DEV_C
+                        rbt = rbt + BITS_PER_WORD
                     Loop
 
                     rnum = rnum * 100 + rbt
@@ -917,11 +917,11 @@ Public Class PLC_MCKV
             ' VB \ truncates toward zero and Mod keeps the dividend's sign, so a negative sum is
             ' corrected by borrowing one word and keeping the bit non-negative. DM00100.3 with
             ' offset -5 lands in word 99.
-            rnum = (BitNum + Offset) \ DEV_C
-            rbt = (BitNum + Offset) Mod DEV_C
+            rnum = (BitNum + Offset) \ BITS_PER_WORD
+            rbt = (BitNum + Offset) Mod BITS_PER_WORD
             If rbt < 0 Then
                 rnum = rnum - 1
-                rbt = rbt + DEV_C
+                rbt = rbt + BITS_PER_WORD
             End If
 
             rnum = rnum + DevNum
@@ -1120,7 +1120,7 @@ Public Class PLC_MCKV
                 Next
             End If
             poi += lng
-            dnum += If(btyp.fBitDev, lng * DEV_C, lng)
+            dnum += If(btyp.fBitDev, lng * BITS_PER_WORD, lng)
             size -= lng
         Loop
         sw.Stop()
