@@ -312,7 +312,7 @@ Partial Public Class PLC_SLMP
                 st = _ComInfo.Elapsed
                 ' Bits other than bitp are written back exactly as read. A change made to the same
                 ' word between the read and the write is overwritten.
-                sv = 1S << (CShort(bitp) And DEV_LTC)
+                sv = 1S << (CShort(bitp) And MAX_BIT_NUMBER)
                 buf(0) = CShort(buf(0) Or sv)
                 '
                 ' 書き込み
@@ -368,7 +368,7 @@ Partial Public Class PLC_SLMP
                 Dim sv As Short
                 Dim st As Long
                 st = _ComInfo.Elapsed
-                sv = 1S << (CShort(bitp) And DEV_LTC)
+                sv = 1S << (CShort(bitp) And MAX_BIT_NUMBER)
                 sv = CShort(Not sv)
                 buf(0) = CShort(buf(0) And sv)
                 '
@@ -411,17 +411,17 @@ Partial Public Class PLC_SLMP
             ' ビットデバイスの場合
             ' ワードデバイスに置き換える
             '
-            wdev = RemakeDevice(typ, (num And Not DEV_LTC), bitp, 0)
+            wdev = RemakeDevice(typ, (num And Not MAX_BIT_NUMBER), bitp, 0)
             ' The bit's position inside that word is the part of num that the previous line
             ' cleared.
-            bitp = num And DEV_LTC
+            bitp = num And MAX_BIT_NUMBER
 
             ret = ReadDeviceBlock(wdev, 1, buf)
             If (ret <> 0) Then
                 Return ret
             End If
             st = _ComInfo.Elapsed
-            sv = 1S << (CShort(bitp) And DEV_LTC)
+            sv = 1S << (CShort(bitp) And MAX_BIT_NUMBER)
             ' The read is used only to learn the current state. The change is then written through
             ' WriteBitDevice for this one bit, so the other bits of the word read are not written
             ' back.
@@ -448,7 +448,7 @@ Partial Public Class PLC_SLMP
                     Return ret
                 End If
                 st = _ComInfo.Elapsed
-                sv = 1S << (CShort(bitp) And DEV_LTC)
+                sv = 1S << (CShort(bitp) And MAX_BIT_NUMBER)
                 buf(0) = CShort(buf(0) Xor sv)
                 '
                 ' 書き込み
@@ -544,7 +544,7 @@ Partial Public Class PLC_SLMP
                 Next
             End If
             poi += lng
-            num += If(devtype.fBitDev, lng * DEV_LTN, lng)
+            num += If(devtype.fBitDev, lng * BITS_PER_WORD, lng)
             size -= lng
         Loop
         sw.Stop()
@@ -1212,11 +1212,11 @@ Partial Public Class PLC_SLMP
 '
             Select Case DevTyp
                 ' Only these word devices accept a ".n" bit suffix. The suffix is hex, so "D100.A"
-                ' is bit 10, and it must lie from 0 to DEV_LTC.
+                ' is bit 10, and it must lie from 0 to MAX_BIT_NUMBER.
                 Case DEV_SD, DEV_D, DEV_W, DEV_SW, DEV_R, DEV_ZR, DEV_RD
                     If (sBit = True) Then
                         BitNum = Integer.Parse(dev(1), System.Globalization.NumberStyles.HexNumber)
-                        If (BitNum < 0 Or BitNum > DEV_LTC) Then Return False
+                        If (BitNum < 0 Or BitNum > MAX_BIT_NUMBER) Then Return False
                     Else
                         BitNum = -1
                     End If
@@ -1322,7 +1322,7 @@ Partial Public Class PLC_SLMP
             Case Else
                 ' A bit device can be used as a word only when it starts on a 16-bit boundary. M32
                 ' gives 32 And &HF = 0, so it is True. M33 is False. X20 is hex 32, so it is True.
-                If ((num And &HF) = 0) Then Return True
+                If ((num And MAX_BIT_NUMBER) = 0) Then Return True
         End Select
 
         Return False
@@ -1371,7 +1371,7 @@ Partial Public Class PLC_SLMP
         If (dd.fBitDev = True) Then
             ' For bit devices, a word offset is turned into a bit offset, so Offset 2 moves two
             ' whole words of bits.
-            Offset = Offset * DEV_LTN
+            Offset = Offset * BITS_PER_WORD
         End If
         Return RemakeDevice(typ, num, bitp, Offset)
 
@@ -1396,7 +1396,7 @@ Partial Public Class PLC_SLMP
         If (ty.fBitDev = True) Then
             ' This clears the bit-position part of the number, rounding it down to the first bit
             ' of its word.
-            num = num And Not DEV_LTC
+            num = num And Not MAX_BIT_NUMBER
         Else
             ' Word devices only lose their bit suffix: "D100.3" becomes "D00100".
             bitp = -1
@@ -1647,12 +1647,12 @@ Partial Public Class PLC_SLMP
             ' Offset counts bits here and may carry into neighbouring words. \ and Mod truncate
             ' toward zero, so a negative sum leaves a negative remainder; the next step borrows
             ' one word to bring it into range. Example: bit 3 with Offset -5 gives 0 words and
-            ' remainder -2, which becomes one word back and bit DEV_LTN - 2.
-            bit = ((BitNum + Offset) \ DEV_LTN)
-            Dim bt As Integer = (BitNum + Offset) Mod DEV_LTN
+            ' remainder -2, which becomes one word back and bit BITS_PER_WORD - 2.
+            bit = ((BitNum + Offset) \ BITS_PER_WORD)
+            Dim bt As Integer = (BitNum + Offset) Mod BITS_PER_WORD
             If (bt < 0) Then
                 bit -= 1
-                bt += DEV_LTN
+                bt += BITS_PER_WORD
             End If
             bit += DevNum
             ' A borrow that goes below word 0 gives an empty string.
