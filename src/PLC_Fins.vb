@@ -142,10 +142,10 @@ Public Class PLC_Fins
         Dim DevTyp As Integer, DevNum As Integer, BitNum As Integer
         Dim totalwordno As Integer
         Dim wordno As Integer
-        Dim sendbytes As Integer
-        Dim ErrorCode As Integer
-        Dim ErrorCode2 As Short
-        Dim rcvidx As Integer, ErrorCode3 As Integer
+        Dim replybytes As Integer
+        Dim rcvlen As Integer
+        Dim endcode As Short
+        Dim rcvidx As Integer, datalen As Integer
         Dim retc As Integer
         Dim idx As Integer
         Dim wktime As Stopwatch
@@ -188,9 +188,9 @@ Public Class PLC_Fins
             '-----------------------------
             Dim idxsnd As Integer = idx
             If DevTyp = 4 OrElse DevTyp = 5 Then
-                sendbytes = wordno
+                replybytes = wordno
             Else
-                sendbytes = wordno * 2
+                replybytes = wordno * 2
             End If
 
             '---デバイス情報をセットする
@@ -217,30 +217,30 @@ Public Class PLC_Fins
             '---------------------
             'データの受信を行う
             '---------------------
-            retc = ReceiveWithTimeoutChecking(ErrorCode)
+            retc = ReceiveWithTimeoutChecking(rcvlen)
             If retc <> 0 Then
                 wktime.Stop()
                 _ComInfo.Elapsed = wktime.ElapsedMilliseconds
                 Return retc
             End If
 
-            retc = CheckHeaderData(ErrorCode, ErrorCode2, rcvidx, ErrorCode3)
+            retc = CheckHeaderData(rcvlen, endcode, rcvidx, datalen)
             If retc <> 0 Then
                 wktime.Stop()
                 _ComInfo.Elapsed = wktime.ElapsedMilliseconds
                 Return retc
-            ElseIf ErrorCode2 <> 0 Then
+            ElseIf endcode <> 0 Then
                 wktime.Stop()
                 _ComInfo.Elapsed = wktime.ElapsedMilliseconds
-                ' ErrorCode2 is a Short, and the And with &HFFFF widens it to a non-negative
+                ' endcode is a Short, and the And with &HFFFF widens it to a non-negative
                 ' Integer, so a code such as &H8000 is returned as 32768 rather than -32768.
-                Return (ErrorCode2 And &HFFFF)
+                Return (endcode And &HFFFF)
             End If
 
-            ' ErrorCode3 from CheckHeaderData must cover at least the bytes this chunk
+            ' datalen from CheckHeaderData must cover at least the bytes this chunk
             ' expects. For example, 999 words need 1998 bytes. If it is short, the copy below
             ' would read past the real data.
-            If sendbytes > ErrorCode3 Then
+            If replybytes > datalen Then
                 wktime.Stop()
                 _ComInfo.Elapsed = wktime.ElapsedMilliseconds
                 Return RET_RECV_LENGTH_ERROR
@@ -289,7 +289,7 @@ Public Class PLC_Fins
         Dim totalwordno As Integer
         Dim wordno As Integer
         Dim idx As Integer
-        Dim ErrorCode As Integer, ErrorCode2 As Short, rcvidx As Integer, ErrorCode3 As Integer
+        Dim rcvlen As Integer, endcode As Short, rcvidx As Integer, datalen As Integer
         Dim retc As Integer
         Dim wktime As Stopwatch
         '***未接続
@@ -345,23 +345,23 @@ Public Class PLC_Fins
                 Return retc
             End If
             '受信
-            retc = ReceiveWithTimeoutChecking(ErrorCode)
+            retc = ReceiveWithTimeoutChecking(rcvlen)
             If retc <> 0 Then
                 wktime.Stop()
                 _ComInfo.Elapsed = wktime.ElapsedMilliseconds
                 Return retc
             End If
 
-            retc = CheckHeaderData(ErrorCode, ErrorCode2, rcvidx, ErrorCode3)
+            retc = CheckHeaderData(rcvlen, endcode, rcvidx, datalen)
 
             If retc <> 0 Then  '異常検知(通信エラー)
                 wktime.Stop()
                 _ComInfo.Elapsed = wktime.ElapsedMilliseconds
                 Return retc
-            ElseIf ErrorCode2 <> 0 Then '異常完了時のエラーコード
+            ElseIf endcode <> 0 Then '異常完了時のエラーコード
                 wktime.Stop()
                 _ComInfo.Elapsed = wktime.ElapsedMilliseconds
-                Return (ErrorCode2 And &HFFFF)
+                Return (endcode And &HFFFF)
             End If
             DevNum = DevNum + wordno
             size = size - wordno
@@ -442,9 +442,9 @@ Public Class PLC_Fins
     Public Overrides Function ReadDeviceRandom(DeviceList() As String, size As Integer, ByRef data() As Short) As Integer
         Dim totalwordno As Integer
         Dim wordno As Integer
-        Dim sendbytes As Integer
-        Dim ErrorCode As Integer
-        Dim ErrorCode2 As Short, rcvidx As Integer, ErrorCode3 As Integer
+        Dim replybytes As Integer
+        Dim rcvlen As Integer
+        Dim endcode As Short, rcvidx As Integer, datalen As Integer
         Dim retc As Integer
         Dim idx As Integer
         Dim tno As Integer
@@ -493,14 +493,14 @@ Public Class PLC_Fins
             End If
 
             Dim idxsnd As Integer = idx
-            sendbytes = 0
-            ' Each address adds a 4-byte entry to the request. sendbytes counts the reply
+            replybytes = 0
+            ' Each address adds a 4-byte entry to the request. replybytes counts the reply
             ' bytes expected for it: 3 for a word entry and 2 for a one-byte flag.
             For wkidx As Integer = 0 To wordno - 1
                 If DevType(tno) <> 4 AndAlso DevType(tno) <> 5 Then
-                    sendbytes = sendbytes + 3
+                    replybytes = replybytes + 3
                 Else
-                    sendbytes = sendbytes + 2
+                    replybytes = replybytes + 2
                 End If
                 idxsnd = SetSendBufForDeviceInfo(idxsnd, DevType(tno), DevNum(tno), BitNum(tno))
                 tno = tno + 1
@@ -521,26 +521,26 @@ Public Class PLC_Fins
             '---------------------
             'データの受信を行う
             '---------------------
-            retc = ReceiveWithTimeoutChecking(ErrorCode)
+            retc = ReceiveWithTimeoutChecking(rcvlen)
             If retc <> 0 Then
                 wktime.Stop()
                 _ComInfo.Elapsed = wktime.ElapsedMilliseconds
                 Return retc
             End If
 
-            retc = CheckHeaderData(ErrorCode, ErrorCode2, rcvidx, ErrorCode3)
+            retc = CheckHeaderData(rcvlen, endcode, rcvidx, datalen)
             If retc <> 0 Then
                 wktime.Stop()
                 _ComInfo.Elapsed = wktime.ElapsedMilliseconds
                 Return retc
-            ElseIf ErrorCode2 <> 0 Then
+            ElseIf endcode <> 0 Then
                 wktime.Stop()
                 _ComInfo.Elapsed = wktime.ElapsedMilliseconds
-                Return ErrorCode2 And &HFFFF
+                Return endcode And &HFFFF
             End If
             ' The reply must be at least as long as the sum counted while the request was
             ' built. Otherwise the loop below would read stale buffer bytes.
-            If sendbytes > ErrorCode3 Then
+            If replybytes > datalen Then
                 wktime.Stop()
                 _ComInfo.Elapsed = wktime.ElapsedMilliseconds
                 Return RET_RECV_LENGTH_ERROR
@@ -1218,7 +1218,7 @@ Public Class PLC_Fins
     Private Function WriteBitDevice(Device As String, fset As Boolean) As Integer
         Dim DevTyp As Integer, DevNum As Integer, BitNum As Integer
         Dim idx As Integer
-        Dim ErrorCode As Integer, ErrorCode2 As Short, rcvidx As Integer, ErrorCode3 As Integer
+        Dim rcvlen As Integer, endcode As Short, rcvidx As Integer, datalen As Integer
         Dim retc As Integer
         Dim wktime As Stopwatch
 
@@ -1268,22 +1268,22 @@ Public Class PLC_Fins
             Return retc
         End If
 
-        retc = ReceiveWithTimeoutChecking(ErrorCode)
+        retc = ReceiveWithTimeoutChecking(rcvlen)
         If retc <> 0 Then
             wktime.Stop()
             _ComInfo.Elapsed = wktime.ElapsedMilliseconds
             Return retc
         End If
 
-        retc = CheckHeaderData(ErrorCode, ErrorCode2, rcvidx, ErrorCode3)
+        retc = CheckHeaderData(rcvlen, endcode, rcvidx, datalen)
         If retc <> 0 Then  '異常検知(通信エラー)
             wktime.Stop()
             _ComInfo.Elapsed = wktime.ElapsedMilliseconds
             Return retc
-        ElseIf ErrorCode2 <> 0 Then '異常完了時のエラーコード
+        ElseIf endcode <> 0 Then '異常完了時のエラーコード
             wktime.Stop()
             _ComInfo.Elapsed = wktime.ElapsedMilliseconds
-            Return (ErrorCode2 And &HFFFF)
+            Return (endcode And &HFFFF)
         End If
 
         '****正常に書き込みが行われた
