@@ -1648,34 +1648,34 @@ Partial Public Class PLC_SLMP
             ' toward zero, so a negative sum leaves a negative remainder; the next step borrows
             ' one word to bring it into range. Example: bit 3 with Offset -5 gives 0 words and
             ' remainder -2, which becomes one word back and bit BITS_PER_WORD - 2.
-            bit = ((BitNum + Offset) \ BITS_PER_WORD)
-            Dim bt As Integer = (BitNum + Offset) Mod BITS_PER_WORD
-            If (bt < 0) Then
-                bit -= 1
-                bt += BITS_PER_WORD
-            End If
-            bit += DevNum
-            ' A borrow that goes below word 0 gives an empty string.
+            no = ((BitNum + Offset) \ BITS_PER_WORD)
+            bit = (BitNum + Offset) Mod BITS_PER_WORD
             If (bit < 0) Then
+                no -= 1
+                bit += BITS_PER_WORD
+            End If
+            no += DevNum
+            ' A borrow that goes below word 0 gives an empty string.
+            If (no < 0) Then
                 Return ""
             End If
             Select Case DevTyp
                 Case DEV_SD
                     ' The bit is written as one hex digit, matching the hex parse in
                     ' SeparateDevice.
-                    dn = "SD" & bit.ToString("D4") & "." & bt.ToString("X")
+                    dn = "SD" & no.ToString("D4") & "." & bit.ToString("X")
                 Case DEV_D
-                    dn = "D" & bit.ToString("D5") & "." & bt.ToString("X")
+                    dn = "D" & no.ToString("D5") & "." & bit.ToString("X")
                 Case DEV_W
-                    dn = "W" & bit.ToString("X4") & "." & bt.ToString("X")
+                    dn = "W" & no.ToString("X4") & "." & bit.ToString("X")
                 Case DEV_SW
-                    dn = "SW" & bit.ToString("X4") & "." & bt.ToString("X")
+                    dn = "SW" & no.ToString("X4") & "." & bit.ToString("X")
                 Case DEV_R
-                    dn = "R" & bit.ToString("D5") & "." & bt.ToString("X")
+                    dn = "R" & no.ToString("D5") & "." & bit.ToString("X")
                 Case DEV_ZR
-                    dn = "ZR" & bit.ToString("D6") & "." & bt.ToString("X")
+                    dn = "ZR" & no.ToString("D6") & "." & bit.ToString("X")
                 Case DEV_RD
-                    dn = "RD" & bit.ToString("D6") & "." & bt.ToString("X")
+                    dn = "RD" & no.ToString("D6") & "." & bit.ToString("X")
                 Case Else
                     dn = ""
             End Select
