@@ -1582,21 +1582,21 @@ Public Class PLC_Fins
             Select Case DevTyp
                 Case 100
                     Return &HB0
-                Case 101
+                Case DEV_WORD_W
                     Return &HB1
-                Case 102
+                Case DEV_WORD_H
                     Return &HB2
-                Case 103
+                Case DEV_WORD_A
                     Return &HB3
-                Case 104
+                Case DEV_WORD_T
                     Return &H89
-                Case 105
+                Case DEV_WORD_C
                     Return &H89
-                Case 106
+                Case DEV_WORD_D
                     Return &H82
-                Case 107
+                Case DEV_WORD_E
                     Return &H98
-                Case 108
+                Case DEV_WORD_E0
                     Return &HA0
                 Case 109
                     Return &HA1

@@ -307,7 +307,7 @@
             ' length, start offset and stride. The length checks keep the parse loops inside the
             ' received bytes.
             Select Case DevTyp
-                Case 13, 16, 19, 22
+                Case DEV_T, DEV_C, DEV_CTH, DEV_CTC
                     ' One value per RECORD_LENGTH bytes. The check compares against the length with
                     ' the last byte already removed.
                     If res < (lng * RECORD_LENGTH) Then
@@ -328,7 +328,7 @@
                     Next
                 ' For these types, four hex characters are taken from each field starting at
                 ' offset 2, and the stride is RECORD_LENGTH.
-                Case 20, 23
+                Case DEV_CTHC, DEV_CTCC
                     If res < (lng * RECORD_LENGTH) Then
                         sw.Stop()               ' Stop time monitoring
                         _ComInfo.Elapsed = sw.ElapsedMilliseconds
@@ -347,7 +347,7 @@
                     Next
                 ' Same as above but starting at offset 7 in each field. Only four hex characters
                 ' are taken even though the field is wider.
-                Case 21, 24
+                Case DEV_CTHS, DEV_CTCS
                     If res < (lng * RECORD_LENGTH) Then
                         sw.Stop()               ' Stop time monitoring
                         _ComInfo.Elapsed = sw.ElapsedMilliseconds
@@ -1269,7 +1269,7 @@
                         End If
                         Return True
                     ' These word types never take a bit suffix.
-                    Case 12, 14, 15, 17, 18, 20, 21, 23, DEV_CTCS, DEV_AT
+                    Case DEV_Z, DEV_TC, DEV_TS, DEV_CC, DEV_CS, DEV_CTHC, DEV_CTHS, DEV_CTCC, DEV_CTCS, DEV_AT
                         ' The index register is numbered from 1, so Z0 is rejected. RemakeDevice
                         ' applies the same limit.
                         If DevTyp = DEV_Z And DevNum < 1 Then Return False
@@ -1329,7 +1329,7 @@
                 '   Bit device is R/B/MR/T/C/CTH/CTC,  and Word device is D, W, TC/TS/CC//CS/CTHC/CTHS/CTCC/CTCS, and so on.
                 ' If a device consists of [Device][Number], No.0 - 5, 13, 16, 19 and 22 are Bit-device.
                 '--------------------------------------------------------------------------------
-                Case 0 To 5, 13, 16, 19, DEV_CTC
+                Case 0 To 5, DEV_T, DEV_C, DEV_CTH, DEV_CTC
                     '--------------------------------------------------------------------------------
                     Return True
                 ' Only word types that SeparateDevice lets take a suffix can reach True here.
@@ -1518,7 +1518,7 @@
             ' Even if the device is a bit-device, it is available both bit access and word access basically
             ' If (and only if) the device consists of 'Device'+'Number'.'BitNumber' style, you can access the case by ignoring 'BitNumber'
             '-----------------------------------------------------------------------------
-            Case 0 To 5, 13, 16, 19, DEV_CTC
+            Case 0 To 5, DEV_T, DEV_C, DEV_CTH, DEV_CTC
                 res.fBitDev = True
                 res.fBitOK = True
                 res.fWordOK = True
@@ -1559,17 +1559,17 @@
         '-----------------------------------------------------------------------------
         Dim wLen As Integer         ' max number of data
         Select Case typ
-            Case 11
+            Case DEV_TM
                 wLen = 512
-            Case 12
+            Case DEV_Z
                 wLen = 12
-            Case 13, 14, 15, 16, 17, 18
+            Case DEV_T, DEV_TC, DEV_TS, DEV_C, DEV_CC, DEV_CS
                 wLen = 120
-            Case 19, 20, 21
+            Case DEV_CTH, DEV_CTHC, DEV_CTHS
                 wLen = 2
-            Case 22, 23, 24
+            Case DEV_CTC, DEV_CTCC, DEV_CTCS
                 wLen = 4
-            Case 25
+            Case DEV_AT
                 wLen = 8
             ' Types not listed, such as DM, R and W, allow up to 1000 values per command.
             Case Else
@@ -1853,42 +1853,42 @@
                     Return "FM" & ret.ToString("D5")
                 Case 9
                     Return "ZF" & ret.ToString("D5")
-                Case 10
+                Case DEV_W
                     Return "W" & ret.ToString("X4")
-                Case 11
+                Case DEV_TM
                     Return "TM" & ret.ToString("D3")
-                Case 12
+                Case DEV_Z
                     Return "Z" & ret.ToString("D2")
-                Case 13
+                Case DEV_T
                     Return "T" & ret.ToString("D4")
-                Case 14
+                Case DEV_TC
                     Return "TC" & ret.ToString("D4")
 
-                Case 15
+                Case DEV_TS
                     Return "TS" & ret.ToString("D4")
-                Case 16
+                Case DEV_C
                     Return "C" & ret.ToString("D4")
-                Case 17
+                Case DEV_CC
                     Return "CC" & ret.ToString("D4")
-                Case 18
+                Case DEV_CS
                     Return "CS" & ret.ToString("D4")
-                Case 19
+                Case DEV_CTH
                     ' The CTH and CTC families are written without padding, and all three codes in
                     ' each family share one prefix.
                     Return "CTH" & ret.ToString
-                Case 20
+                Case DEV_CTHC
                     Return "CTH" & ret.ToString
-                Case 21
+                Case DEV_CTHS
                     Return "CTH" & ret.ToString
-                Case 22
+                Case DEV_CTC
                     Return "CTC" & ret.ToString
-                Case 23
+                Case DEV_CTCC
                     Return "CTC" & ret.ToString
-                Case 24
+                Case DEV_CTCS
                     Return "CTC" & ret.ToString
-                Case 25
+                Case DEV_AT
                     Return "AT" & ret.ToString
-                Case 26
+                Case DEV_CM
                     Return "CM" & ret.ToString("D4")
                 Case 27
                     Return "VM" & ret.ToString("D5")
@@ -1925,11 +1925,11 @@
                         Return "FM" & d.ToString("D5") & "." & i.ToString
                     Case 9
                         Return "ZF" & d.ToString("D5") & "." & i.ToString
-                    Case 10
+                    Case DEV_W
                         Return "W" & d.ToString("X4") & "." & i.ToString
-                    Case 11
+                    Case DEV_TM
                         Return "TM" & d.ToString("D3") & "." & i.ToString
-                    Case 26
+                    Case DEV_CM
                         Return "CM" & d.ToString("D4") & "." & i.ToString
                     Case 27
                         Return "VM" & d.ToString("D5") & "." & i.ToString
@@ -1971,39 +1971,39 @@
                 Return "FM"
             Case 9
                 Return "ZF"
-            Case 10
+            Case DEV_W
                 Return "W"
-            Case 11
+            Case DEV_TM
                 Return "TM"
-            Case 12
+            Case DEV_Z
                 Return "Z"
-            Case 13
+            Case DEV_T
                 Return "T"
-            Case 14
+            Case DEV_TC
                 Return "TC"
-            Case 15
+            Case DEV_TS
                 Return "TS"
-            Case 16
+            Case DEV_C
                 Return "C"
-            Case 17
+            Case DEV_CC
                 Return "CC"
-            Case 18
+            Case DEV_CS
                 Return "CS"
-            Case 19
+            Case DEV_CTH
                 Return "CTH"
-            Case 20
+            Case DEV_CTHC
                 Return "CTH"
-            Case 21
+            Case DEV_CTHS
                 Return "CTH"
-            Case 22
+            Case DEV_CTC
                 Return "CTC"
-            Case 23
+            Case DEV_CTCC
                 Return "CTC"
-            Case 24
+            Case DEV_CTCS
                 Return "CTC"
-            Case 25
+            Case DEV_AT
                 Return "AT"
-            Case 26
+            Case DEV_CM
                 Return "CM"
             Case 27
                 Return "VM"

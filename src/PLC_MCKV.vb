@@ -659,7 +659,7 @@ Public Class PLC_MCKV
         If Not SeparateDevice(Device, dtyp, dnum, bitn) Then Return False
 
         Select Case dtyp
-            Case 6 To DEV_W, 14, 17, 26
+            Case 6 To DEV_W, DEV_TC, DEV_CC, 26
                 If bitn = -1 Then Return True
         End Select
 
@@ -674,7 +674,7 @@ Public Class PLC_MCKV
         If Not SeparateDevice(Device, dtyp, dnum, bitn) Then Return False
 
         Select Case dtyp
-            Case 6 To DEV_W, 14, 17, 26
+            Case 6 To DEV_W, DEV_TC, DEV_CC, 26
                 If bitn <> -1 Then Return False
                 Return True
             Case 0, 2, 3, 4
@@ -765,7 +765,7 @@ Public Class PLC_MCKV
 
         ' R goes out as X, which the MC protocol numbers in hex like B, ZR (ZF) and W.
         Select Case typ
-            Case 0, 1, 9, 10
+            Case 0, 1, 9, DEV_W
                 bt.fHex = True
         End Select
 
@@ -898,15 +898,15 @@ Public Class PLC_MCKV
                     Return "FM" & rnum.ToString("D5")
                 Case 9
                     Return "ZF" & rnum.ToString("D5")
-                Case 10
+                Case DEV_W
                     Return "W" & rnum.ToString("X4")
-                Case 13
+                Case DEV_T
                     Return "T" & rnum.ToString("D4")
-                Case 14
+                Case DEV_TC
                     Return "TC" & rnum.ToString("D4")
-                Case 16
+                Case DEV_C
                     Return "C" & rnum.ToString("D4")
-                Case 17
+                Case DEV_CC
                     Return "CC" & rnum.ToString("D4")
                 Case 26
                     Return "CM" & rnum.ToString("D4")
@@ -938,7 +938,7 @@ Public Class PLC_MCKV
                     Return "FM" & rnum.ToString("D5") & "." & rbt.ToString
                 Case 9
                     Return "ZF" & rnum.ToString("D5") & "." & rbt.ToString
-                Case 10
+                Case DEV_W
                     Return "W" & rnum.ToString("X4") & "." & rbt.ToString
                 Case 26
                     Return "CM" & rnum.ToString("D4") & "." & rbt.ToString
@@ -979,15 +979,15 @@ Public Class PLC_MCKV
                 Return "R*"
             Case 9
                 Return "ZR"
-            Case 10
+            Case DEV_W
                 Return "W*"
-            Case 13
+            Case DEV_T
                 Return "TS"
-            Case 14
+            Case DEV_TC
                 Return "TN"
-            Case 16
+            Case DEV_C
                 Return "CS"
-            Case 17
+            Case DEV_CC
                 Return "CN"
             Case Else
                 Return ""
@@ -1021,15 +1021,15 @@ Public Class PLC_MCKV
                 Return &HAF
             Case 9
                 Return &HB0
-            Case 10
+            Case DEV_W
                 Return &HB4
-            Case 13
+            Case DEV_T
                 Return &HC1
-            Case 14
+            Case DEV_TC
                 Return &HC2
-            Case 16
+            Case DEV_C
                 Return &HC4
-            Case 17
+            Case DEV_CC
                 Return &HC5
             Case Else
                 Return 0
