@@ -77,7 +77,7 @@ Public Class DataConv
     ''' </summary>
     Public Shared Sub Word2Byte(data As Short, ByRef LoByte As Byte, ByRef HiByte As Byte)
 
-        Dim buff As Byte() = BitConverter.GetBytes(CType(data, Int16))
+        Dim buff As Byte() = BitConverter.GetBytes(data)
 
         LoByte = buff(0)
         HiByte = buff(1)

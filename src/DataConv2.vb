@@ -328,7 +328,7 @@ Public Class DataConv2
                     btData(iOrder(0)) = iAsc : iWN += 1
                 Else
                     btData(iOrder(1)) = iAsc : iWN += 1
-                    data(iIndex) = CShort(Byte2Word(btData(0), btData(1)))
+                    data(iIndex) = Byte2Word(btData(0), btData(1))
                     iIndex += 1
                     btData(0) = 0 : btData(1) = 0
                 End If
@@ -337,7 +337,7 @@ Public Class DataConv2
             ' An odd length leaves a half-filled word. Its other byte is still 0 from the reset
             ' above or from the initial array.
             If (AscString.Length And 1) Then
-                data(iIndex) = CShort(Byte2Word(btData(0), btData(1)))
+                data(iIndex) = Byte2Word(btData(0), btData(1))
                 iIndex += 1
                 iWN += 1
             End If

@@ -309,7 +309,7 @@ Public MustInherit Class PLCComm
             ' The value is ignored while open or when the text is not a valid address, and the old
             ' value stays. dummy only receives TryParse's output.
             If Not IsOpened() Then
-                Dim dummy As New System.Net.IPAddress(0L)
+                Dim dummy As System.Net.IPAddress = Nothing
                 If System.Net.IPAddress.TryParse(Value, dummy) Then
                     _ComPrm.IPAddress = Value
                 End If

@@ -420,7 +420,7 @@ Public Class PLC_Fins
         ' the total covers both requests.
         elapse = _ComInfo.Elapsed
         'ビットフラグを作る
-        BitMsk = 1S << (CShort(BitNum) And MAX_BIT_NUMBER)
+        BitMsk = 1S << (BitNum And MAX_BIT_NUMBER)
         ' The read and the write are separate requests. The new value depends on the bit as it
         ' was at read time.
         If (data(0) And BitMsk) = 0 Then
@@ -1188,7 +1188,7 @@ Public Class PLC_Fins
         If typ < 100 And typ <> 4 And typ <> 5 Then
             _ComInfo.Bufs(idx) = CByte(bit And MAX_BIT_NUMBER)
         Else
-            _ComInfo.Bufs(idx) = CByte(0)
+            _ComInfo.Bufs(idx) = 0
         End If
         idx = idx + 1
         Return idx

@@ -618,10 +618,10 @@
             elapsed = _ComInfo.Elapsed
             ' BitNum is masked with MAX_BIT_NUMBER, the same limit SeparateDevice checks bit numbers
             ' against. For "DM100.3" low is 1 << 3 = 8.
-            low = CShort(1) << (CShort(BitNum) And MAX_BIT_NUMBER)
+            low = 1S << (BitNum And MAX_BIT_NUMBER)
             ' The OR leaves all other bits of the word as read. For the top bit, low is negative
             ' as a Short, and the OR still sets only that bit.
-            data(0) = CShort(data(0) Or low)
+            data(0) = data(0) Or low
             ' On a write error the function returns the write's code. The word on the controller
             ' is then unchanged.
             SetBit = WriteDeviceBlock(dev, 1, data)
@@ -686,10 +686,10 @@
             ' The read time is kept so that the total reported after the write includes it.
             elapsed = _ComInfo.Elapsed
             ' Example: for bit 3, low = 8, and after Not it has every bit set except bit 3.
-            low = CShort(1) << (CShort(BitNum) And MAX_BIT_NUMBER)
-            low = CShort(Not low)
+            low = 1S << (BitNum And MAX_BIT_NUMBER)
+            low = Not low
             ' The AND clears only the chosen bit and keeps the others as read.
-            data(0) = CShort(data(0) And low)
+            data(0) = data(0) And low
             ResetBit = WriteDeviceBlock(dev, 1, data)
 
             _ComInfo.Elapsed += elapsed
@@ -774,7 +774,7 @@
             elapsed = _ComInfo.Elapsed
             ' The mask uses the same limit as SetBit and ResetBit, so all three agree on which bit
             ' a number means.
-            low = CShort(1) << (CShort(BitNum) And MAX_BIT_NUMBER)
+            low = 1S << (BitNum And MAX_BIT_NUMBER)
             ' A clear bit is set and a set bit is cleared. The decision uses the value as it was
             ' when read.
             If (data(0) And low) = 0 Then
@@ -805,9 +805,9 @@
             End If
 
             elapsed = _ComInfo.Elapsed
-            low = CShort(1) << (CShort(BitNum) And MAX_BIT_NUMBER)
+            low = 1S << (BitNum And MAX_BIT_NUMBER)
             ' XOR flips only the chosen bit. For example, 0x0009 XOR 8 gives 0x0001.
-            data(0) = CShort(data(0) Xor low)
+            data(0) = data(0) Xor low
             InverseBit = WriteDeviceBlock(dev, 1, data)
 
             _ComInfo.Elapsed += elapsed

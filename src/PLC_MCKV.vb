@@ -209,9 +209,9 @@ Public Class PLC_MCKV
 
             ' bitn is 0 to 15 here. Bit 15 gives &H8000, which is negative as a Short but still
             ' masks the right bit.
-            WrtBuf = 1S << CShort(bitn)
+            WrtBuf = 1S << bitn
 
-            WordData(0) = CShort(WordData(0) Or WrtBuf)
+            WordData(0) = WordData(0) Or WrtBuf
 
             RetVal = WriteDeviceBlock(Dev, 1, WordData)
 
@@ -262,11 +262,11 @@ Public Class PLC_MCKV
 
             T1 = _ComInfo.Elapsed
 
-            WrtBuf = 1S << CShort(bitn)
+            WrtBuf = 1S << bitn
             ' The inverted mask has every bit set except bitn, so the And clears only that bit.
-            WrtBuf = CShort(Not WrtBuf)
+            WrtBuf = Not WrtBuf
 
-            WordData(0) = CShort(WordData(0) And WrtBuf)
+            WordData(0) = WordData(0) And WrtBuf
 
             RetVal = WriteDeviceBlock(Dev, 1, WordData)
 
@@ -325,7 +325,7 @@ Public Class PLC_MCKV
 
             T1 = _ComInfo.Elapsed
 
-            WrtBuf = 1S << CShort(bitn)
+            WrtBuf = 1S << bitn
 
             ' Only the target bit is written, through WriteBitDevice, with the opposite of the
             ' state just read. The word read above is never written back.
@@ -354,9 +354,9 @@ Public Class PLC_MCKV
 
             T1 = _ComInfo.Elapsed
 
-            WrtBuf = 1S << CShort(bitn)
+            WrtBuf = 1S << bitn
             ' Xor flips only bitn and leaves the other 15 bits as read.
-            WordData(0) = CShort(WordData(0) Xor WrtBuf)
+            WordData(0) = WordData(0) Xor WrtBuf
 
             RetVal = WriteDeviceBlock(Dev, 1, WordData)
 

@@ -312,8 +312,8 @@ Partial Public Class PLC_SLMP
                 st = _ComInfo.Elapsed
                 ' Bits other than bitp are written back exactly as read. A change made to the same
                 ' word between the read and the write is overwritten.
-                sv = 1S << (CShort(bitp) And MAX_BIT_NUMBER)
-                buf(0) = CShort(buf(0) Or sv)
+                sv = 1S << (bitp And MAX_BIT_NUMBER)
+                buf(0) = buf(0) Or sv
                 '
                 ' 書き込み
                 '
@@ -368,9 +368,9 @@ Partial Public Class PLC_SLMP
                 Dim sv As Short
                 Dim st As Long
                 st = _ComInfo.Elapsed
-                sv = 1S << (CShort(bitp) And MAX_BIT_NUMBER)
-                sv = CShort(Not sv)
-                buf(0) = CShort(buf(0) And sv)
+                sv = 1S << (bitp And MAX_BIT_NUMBER)
+                sv = Not sv
+                buf(0) = buf(0) And sv
                 '
                 ' 書き込み
                 '
@@ -421,7 +421,7 @@ Partial Public Class PLC_SLMP
                 Return ret
             End If
             st = _ComInfo.Elapsed
-            sv = 1S << (CShort(bitp) And MAX_BIT_NUMBER)
+            sv = 1S << (bitp And MAX_BIT_NUMBER)
             ' The read is used only to learn the current state. The change is then written through
             ' WriteBitDevice for this one bit, so the other bits of the word read are not written
             ' back.
@@ -448,8 +448,8 @@ Partial Public Class PLC_SLMP
                     Return ret
                 End If
                 st = _ComInfo.Elapsed
-                sv = 1S << (CShort(bitp) And MAX_BIT_NUMBER)
-                buf(0) = CShort(buf(0) Xor sv)
+                sv = 1S << (bitp And MAX_BIT_NUMBER)
+                buf(0) = buf(0) Xor sv
                 '
                 ' 書き込み
                 '
