@@ -597,7 +597,7 @@
             ' A one-element array, because ReadDeviceBlock and WriteDeviceBlock require
             ' data.Length >= size.
             Dim data(0) As Short
-            Dim low As Short
+            Dim mask As Short
             Dim ret As Integer
             Dim elapsed As Long
 
@@ -617,11 +617,11 @@
             ' The read's time is saved here because WriteDeviceBlock overwrites _ComInfo.Elapsed.
             elapsed = _ComInfo.Elapsed
             ' BitNum is masked with MAX_BIT_NUMBER, the same limit SeparateDevice checks bit numbers
-            ' against. For "DM100.3" low is 1 << 3 = 8.
-            low = 1S << (BitNum And MAX_BIT_NUMBER)
-            ' The OR leaves all other bits of the word as read. For the top bit, low is negative
+            ' against. For "DM100.3" mask is 1 << 3 = 8.
+            mask = 1S << (BitNum And MAX_BIT_NUMBER)
+            ' The OR leaves all other bits of the word as read. For the top bit, mask is negative
             ' as a Short, and the OR still sets only that bit.
-            data(0) = data(0) Or low
+            data(0) = data(0) Or mask
             ' On a write error the function returns the write's code. The word on the controller
             ' is then unchanged.
             SetBit = WriteDeviceBlock(dev, 1, data)
@@ -670,7 +670,7 @@
             '----------------------------------------------------------------------------
             Dim dev As String
             Dim data(0) As Short
-            Dim low As Short
+            Dim mask As Short
             Dim ret As Integer
             Dim elapsed As Long
 
@@ -685,11 +685,11 @@
 
             ' The read time is kept so that the total reported after the write includes it.
             elapsed = _ComInfo.Elapsed
-            ' Example: for bit 3, low = 8, and after Not it has every bit set except bit 3.
-            low = 1S << (BitNum And MAX_BIT_NUMBER)
-            low = Not low
+            ' Example: for bit 3, mask = 8, and after Not it has every bit set except bit 3.
+            mask = 1S << (BitNum And MAX_BIT_NUMBER)
+            mask = Not mask
             ' The AND clears only the chosen bit and keeps the others as read.
-            data(0) = data(0) And low
+            data(0) = data(0) And mask
             ResetBit = WriteDeviceBlock(dev, 1, data)
 
             _ComInfo.Elapsed += elapsed
@@ -735,7 +735,7 @@
             ' The value read here is used only to decide between set and reset. The write itself
             ' goes to Device as a single bit.
             Dim data(0) As Short
-            Dim low As Short
+            Dim mask As Short
             Dim ret As Integer
             Dim elapsed As Long
 
@@ -774,10 +774,10 @@
             elapsed = _ComInfo.Elapsed
             ' The mask uses the same limit as SetBit and ResetBit, so all three agree on which bit
             ' a number means.
-            low = 1S << (BitNum And MAX_BIT_NUMBER)
+            mask = 1S << (BitNum And MAX_BIT_NUMBER)
             ' A clear bit is set and a set bit is cleared. The decision uses the value as it was
             ' when read.
-            If (data(0) And low) = 0 Then
+            If (data(0) And mask) = 0 Then
                 InverseBit = WriteBitDevice(Device, True)
             Else
                 InverseBit = WriteBitDevice(Device, False)
@@ -791,7 +791,7 @@
             '----------------------------------------------------------------------------
             Dim dev As String
             Dim data(0) As Short
-            Dim low As Short
+            Dim mask As Short
             Dim ret As Integer
             Dim elapsed As Long
 
@@ -805,9 +805,9 @@
             End If
 
             elapsed = _ComInfo.Elapsed
-            low = 1S << (BitNum And MAX_BIT_NUMBER)
+            mask = 1S << (BitNum And MAX_BIT_NUMBER)
             ' XOR flips only the chosen bit. For example, 0x0009 XOR 8 gives 0x0001.
-            data(0) = data(0) Xor low
+            data(0) = data(0) Xor mask
             InverseBit = WriteDeviceBlock(dev, 1, data)
 
             _ComInfo.Elapsed += elapsed

@@ -189,9 +189,9 @@ Public Class PLC_MCKV
         ElseIf btyp.fBitOK = True Then
 
             ' ワード-ビットアクセス
-            Dim WrtBuf As Short
+            Dim BitMask As Short
             Dim RetVal As Integer
-            Dim T1 As Long
+            Dim ReadTime As Long
             Dim Dev As String
             Dim WordData(0) As Short
 
@@ -205,17 +205,17 @@ Public Class PLC_MCKV
             If RetVal <> 0 Then Return RetVal
 
             ' Keeps the read's elapsed time so it is added to Elapsed after the write.
-            T1 = _ComInfo.Elapsed
+            ReadTime = _ComInfo.Elapsed
 
             ' bitn is 0 to 15 here. Bit 15 gives &H8000, which is negative as a Short but still
             ' masks the right bit.
-            WrtBuf = 1S << bitn
+            BitMask = 1S << bitn
 
-            WordData(0) = WordData(0) Or WrtBuf
+            WordData(0) = WordData(0) Or BitMask
 
             RetVal = WriteDeviceBlock(Dev, 1, WordData)
 
-            _ComInfo.Elapsed += T1
+            _ComInfo.Elapsed += ReadTime
 
             Return RetVal
 
@@ -249,9 +249,9 @@ Public Class PLC_MCKV
         ElseIf btyp.fBitOK = True Then
 
             ' ワード-ビットアクセス
-            Dim WrtBuf As Short
+            Dim BitMask As Short
             Dim RetVal As Integer
-            Dim T1 As Long
+            Dim ReadTime As Long
             Dim Dev As String
             Dim WordData(0) As Short
 
@@ -260,17 +260,17 @@ Public Class PLC_MCKV
             RetVal = ReadDeviceBlock(Dev, 1, WordData)
             If RetVal <> 0 Then Return RetVal
 
-            T1 = _ComInfo.Elapsed
+            ReadTime = _ComInfo.Elapsed
 
-            WrtBuf = 1S << bitn
+            BitMask = 1S << bitn
             ' The inverted mask has every bit set except bitn, so the And clears only that bit.
-            WrtBuf = Not WrtBuf
+            BitMask = Not BitMask
 
-            WordData(0) = WordData(0) And WrtBuf
+            WordData(0) = WordData(0) And BitMask
 
             RetVal = WriteDeviceBlock(Dev, 1, WordData)
 
-            _ComInfo.Elapsed += T1
+            _ComInfo.Elapsed += ReadTime
 
             Return RetVal
 
@@ -300,9 +300,9 @@ Public Class PLC_MCKV
 
         If btyp.fBitDev = True Then
 
-            Dim WrtBuf As Short
+            Dim BitMask As Short
             Dim RetVal As Integer
-            Dim T1 As Long
+            Dim ReadTime As Long
             Dim Dev As String
             Dim WordData(0) As Short
 
@@ -323,27 +323,27 @@ Public Class PLC_MCKV
             RetVal = ReadDeviceBlock(Dev, 1, WordData)
             If RetVal <> 0 Then Return RetVal
 
-            T1 = _ComInfo.Elapsed
+            ReadTime = _ComInfo.Elapsed
 
-            WrtBuf = 1S << bitn
+            BitMask = 1S << bitn
 
             ' Only the target bit is written, through WriteBitDevice, with the opposite of the
             ' state just read. The word read above is never written back.
-            If (WordData(0) And WrtBuf) = 0 Then
+            If (WordData(0) And BitMask) = 0 Then
                 RetVal = WriteBitDevice(Device, True)
             Else
                 RetVal = WriteBitDevice(Device, False)
             End If
 
-            _ComInfo.Elapsed += T1
+            _ComInfo.Elapsed += ReadTime
 
             Return RetVal
 
         ElseIf btyp.fBitOK = True Then
 
-            Dim WrtBuf As Short
+            Dim BitMask As Short
             Dim RetVal As Integer
-            Dim T1 As Long
+            Dim ReadTime As Long
             Dim Dev As String
             Dim WordData(0) As Short
 
@@ -352,15 +352,15 @@ Public Class PLC_MCKV
             RetVal = ReadDeviceBlock(Dev, 1, WordData)
             If RetVal <> 0 Then Return RetVal
 
-            T1 = _ComInfo.Elapsed
+            ReadTime = _ComInfo.Elapsed
 
-            WrtBuf = 1S << bitn
+            BitMask = 1S << bitn
             ' Xor flips only bitn and leaves the other 15 bits as read.
-            WordData(0) = WordData(0) Xor WrtBuf
+            WordData(0) = WordData(0) Xor BitMask
 
             RetVal = WriteDeviceBlock(Dev, 1, WordData)
 
-            _ComInfo.Elapsed += T1
+            _ComInfo.Elapsed += ReadTime
 
             Return RetVal
 

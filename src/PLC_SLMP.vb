@@ -305,20 +305,20 @@ Partial Public Class PLC_SLMP
                 If (ret <> 0) Then
                     Return ret
                 End If
-                Dim sv As Short
-                Dim st As Long
+                Dim mask As Short
+                Dim elapsed As Long
                 ' The read's elapsed time is saved here and added to what the write leaves in
                 ' Elapsed, so the reported time includes both requests.
-                st = _ComInfo.Elapsed
+                elapsed = _ComInfo.Elapsed
                 ' Bits other than bitp are written back exactly as read. A change made to the same
                 ' word between the read and the write is overwritten.
-                sv = 1S << (bitp And MAX_BIT_NUMBER)
-                buf(0) = buf(0) Or sv
+                mask = 1S << (bitp And MAX_BIT_NUMBER)
+                buf(0) = buf(0) Or mask
                 '
                 ' 書き込み
                 '
                 Dim rc = WriteDeviceBlock(wdev, 1, buf)
-                _ComInfo.Elapsed += st
+                _ComInfo.Elapsed += elapsed
                 Return rc
             End If
         End If
@@ -365,17 +365,17 @@ Partial Public Class PLC_SLMP
                 If (ret <> 0) Then
                     Return ret
                 End If
-                Dim sv As Short
-                Dim st As Long
-                st = _ComInfo.Elapsed
-                sv = 1S << (bitp And MAX_BIT_NUMBER)
-                sv = Not sv
-                buf(0) = buf(0) And sv
+                Dim mask As Short
+                Dim elapsed As Long
+                elapsed = _ComInfo.Elapsed
+                mask = 1S << (bitp And MAX_BIT_NUMBER)
+                mask = Not mask
+                buf(0) = buf(0) And mask
                 '
                 ' 書き込み
                 '
                 Dim rc = WriteDeviceBlock(wdev, 1, buf)
-                _ComInfo.Elapsed += st
+                _ComInfo.Elapsed += elapsed
                 Return rc
             End If
         End If
@@ -404,8 +404,8 @@ Partial Public Class PLC_SLMP
 
         Dim devtype As DeviceCodeType = JudgeDeviceType(typ, num, bitp)
         Dim ret As Integer
-        Dim sv As Short
-        Dim st As Long
+        Dim mask As Short
+        Dim elapsed As Long
         If (devtype.fBitDev = True) Then
             '
             ' ビットデバイスの場合
@@ -420,17 +420,17 @@ Partial Public Class PLC_SLMP
             If (ret <> 0) Then
                 Return ret
             End If
-            st = _ComInfo.Elapsed
-            sv = 1S << (bitp And MAX_BIT_NUMBER)
+            elapsed = _ComInfo.Elapsed
+            mask = 1S << (bitp And MAX_BIT_NUMBER)
             ' The read is used only to learn the current state. The change is then written through
             ' WriteBitDevice for this one bit, so the other bits of the word read are not written
             ' back.
-            If ((buf(0) And sv) = 0) Then
+            If ((buf(0) And mask) = 0) Then
                 ret = WriteBitDevice(Device, True)
             Else
                 ret = WriteBitDevice(Device, False)
             End If
-            _ComInfo.Elapsed += st
+            _ComInfo.Elapsed += elapsed
             Return ret
 
         Else
@@ -447,14 +447,14 @@ Partial Public Class PLC_SLMP
                 If (ret <> 0) Then
                     Return ret
                 End If
-                st = _ComInfo.Elapsed
-                sv = 1S << (bitp And MAX_BIT_NUMBER)
-                buf(0) = buf(0) Xor sv
+                elapsed = _ComInfo.Elapsed
+                mask = 1S << (bitp And MAX_BIT_NUMBER)
+                buf(0) = buf(0) Xor mask
                 '
                 ' 書き込み
                 '
                 Dim rc = WriteDeviceBlock(wdev, 1, buf)
-                _ComInfo.Elapsed += st
+                _ComInfo.Elapsed += elapsed
                 Return rc
             End If
         End If
