@@ -1,4 +1,3 @@
-Imports System.Runtime.InteropServices
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Threading

@@ -2,7 +2,6 @@ Option Explicit On
 Option Strict On
 
 Imports System.Globalization
-Imports System.Runtime.InteropServices
 
 <ComClass()>
 Public Class PLC_MCKV

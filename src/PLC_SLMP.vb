@@ -1,11 +1,6 @@
 Option Strict On
 Option Explicit On
 
-Imports System.Net
-Imports System.Net.NetworkInformation
-Imports System.Net.Sockets
-Imports System.Runtime.InteropServices
-
 <ComClass()>
 Partial Public Class PLC_SLMP
     Inherits PLCComm
