@@ -2,7 +2,7 @@ Imports System.Net
 Imports System.Net.Sockets
 Imports Xunit
 
-''' <summary>What PLCComm gives every class: the log, the processing time and the route (jobs 10 to 12).</summary>
+''' <summary>What PLCComm gives every class: the log, the processing time and the route.</summary>
 Public Class BaseTests
     Inherits StandInTest
 

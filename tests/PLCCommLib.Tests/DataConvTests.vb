@@ -2,7 +2,7 @@ Imports Xunit
 
 ''' <summary>
 ''' DataConv (shared members) and DataConv2 (the same members on an instance): each test runs on
-''' both through late binding (jobs 13 to 16).
+''' both through late binding.
 ''' </summary>
 Public Class DataConvTests
 

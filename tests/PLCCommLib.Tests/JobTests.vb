@@ -1,6 +1,6 @@
 Imports Xunit
 
-''' <summary>The jobs of each PLC class against the device stand-in (shared/jobs.md 1 to 9).</summary>
+''' <summary>The jobs of each PLC class against the device stand-in.</summary>
 Public Class JobTests
     Inherits StandInTest
 
