@@ -1177,7 +1177,7 @@ Public Class PLC_Fins
             ' GetDeviceCode gives the timer and counter types the same area code. That bit is
             ' the only thing that tells them apart on the wire, so C10 goes out as address
             ' &H800A.
-            num = num Or 32768 ''&H8000
+            num = num Or &H8000
         End If
         CopyMemory(wk, num)
         wk = System.Net.IPAddress.HostToNetworkOrder(wk)
