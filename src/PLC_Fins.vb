@@ -170,7 +170,7 @@ Public Class PLC_Fins
         End If
 
         totalwordno = 0
-        Dim MAX_BLOCK_SIZE As Integer = 999
+        Const MAX_BLOCK_SIZE As Integer = 999
         wktime = Stopwatch.StartNew()
         ' The header and command are built once, before the loop. Each chunk then rewrites
         ' only the bytes from idx onward, so every request reuses the same command prefix.
@@ -308,7 +308,7 @@ Public Class PLC_Fins
         totalwordno = 0
         ' Writes use a smaller per-request limit than reads, so a 2000-word write is sent as
         ' 996, 996 and 8 words.
-        Dim MAX_BLOCK_SIZE As Integer = 996
+        Const MAX_BLOCK_SIZE As Integer = 996
         wktime = Stopwatch.StartNew()
         idx = MakeHeaderAndCommandData(&H102)
         While size > 0
@@ -476,7 +476,7 @@ Public Class PLC_Fins
 
         ' Each random-read request carries at most 167 addresses. A larger list is sent in
         ' several requests that keep the original order.
-        Dim MAX_BLOCK_SIZE As Integer = 167
+        Const MAX_BLOCK_SIZE As Integer = 167
         wktime = System.Diagnostics.Stopwatch.StartNew
         idx = MakeHeaderAndCommandData(&H104)
 
