@@ -57,7 +57,7 @@ Public MustInherit Class PLCComm
     Public Const RET_FINS_FLAME_ERROR As Integer = &HA_00_00_00
 
     ''' <summary>通信データロギング時の制御文字変換用名称文字列一覧(0x00～0x1F)</summary>
-    Friend __CtrlCode As String() = {
+    Friend CtrlCodeNames As String() = {
         "[NUL]", "[SOH]", "[STX]", "[ETX]", "[EOT]", "[ENQ]", "[ACK]", "[BEL]",
         "[BS]", "[HT]", "[LF]", "[VT]", "[FF]", "[CR]", "[SO]", "[SI]",
         "[DLE]", "[DC1]", "[DC2]", "[DC3]", "[DC4]", "[NAK]", "[SYN]", "[ETB]",
@@ -703,10 +703,10 @@ Public MustInherit Class PLCComm
                 blogline.Append("Send: ")
                 If _ComPrm.fAscii Then      'ASCII通信時
                     For k = 0 To size - 1
-                        ' Bytes below 32 index the 32 names in __CtrlCode, so 13 prints as [CR]
+                        ' Bytes below 32 index the 32 names in CtrlCodeNames, so 13 prints as [CR]
                         ' and 127 prints as [DEL].
                         If _ComInfo.Bufs(k) < 32 Then
-                            blogline.Append(__CtrlCode(_ComInfo.Bufs(k)))
+                            blogline.Append(CtrlCodeNames(_ComInfo.Bufs(k)))
                         ElseIf _ComInfo.Bufs(k) = 127 Then
                             blogline.Append("[DEL]")
                         Else
@@ -733,7 +733,7 @@ Public MustInherit Class PLCComm
                 If _ComPrm.fAscii Then      'ASCII通信時
                     For k = 0 To size - 1
                         If _ComInfo.Bufr(k) < 32 Then
-                            blogline.Append(__CtrlCode(_ComInfo.Bufr(k)))
+                            blogline.Append(CtrlCodeNames(_ComInfo.Bufr(k)))
                         ElseIf _ComInfo.Bufr(k) = 127 Then
                             blogline.Append("[DEL]")
                         Else
