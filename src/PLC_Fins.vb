@@ -577,7 +577,7 @@ Public Class PLC_Fins
     ''' <remarks>書込みデータサイズ size 及び バッファサイズ data.Length の許容範囲 1...MAX_WORD_RANDOM_SIZE</remarks>
     Public Overrides Function WriteDeviceRandom(DeviceList() As String, size As Integer, ByRef data() As Short) As Integer
         Dim totaltime As Long = 0
-        Dim szData(0) As Short
+        Dim buf(0) As Short
         Dim idx As Integer
         Dim errCode As Integer
 
@@ -589,10 +589,10 @@ Public Class PLC_Fins
         End If
 
         For idx = 0 To size - 1
-            szData(0) = data(idx)
+            buf(0) = data(idx)
             ' Each address is written with its own single-word block request, so N entries
             ' mean N round trips.
-            errCode = WriteDeviceBlock(DeviceList(idx), 1, szData)
+            errCode = WriteDeviceBlock(DeviceList(idx), 1, buf)
             totaltime += _ComInfo.Elapsed
             ' Writing stops at the first failure, and items already written stay written.
             ' Elapsed then holds the sum up to and including the failed item, for example 5 +
