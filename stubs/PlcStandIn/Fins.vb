@@ -29,7 +29,7 @@ Friend Class Fins
         Return b(i) * 256 + b(i + 1)
     End Function
 
-    Private Shared Function Be(v As Integer, n As Integer) As Byte()
+    Private Shared Function BigEndian(v As Integer, n As Integer) As Byte()
         Dim r(n - 1) As Byte
         For i As Integer = 0 To n - 1
             r(i) = CByte((v >> (8 * (n - 1 - i))) And &HFF)
@@ -54,7 +54,7 @@ Friend Class Fins
                 ' Node address exchange: the client gets the next node 2..254, the server is 1.
                 Dim node As Integer = Threading.Interlocked.Increment(lastNode)
                 node = (node - 2) Mod 253 + 2
-                Return Join(Magic, Be(16, 4), Be(1, 4), Be(0, 4), Be(node, 4), Be(1, 4))
+                Return Join(Magic, BigEndian(16, 4), BigEndian(1, 4), BigEndian(0, 4), BigEndian(node, 4), BigEndian(1, 4))
             End If
             h = 16
         End If
@@ -73,7 +73,7 @@ Friend Class Fins
                 ElseIf area IsNot Nothing Then
                     For k As Integer = 0 To count - 1
                         If cmd = &H101 Then
-                            data.AddRange(Be(mem.GetWord(area, (addr + k) * 16), 2))
+                            data.AddRange(BigEndian(mem.GetWord(area, (addr + k) * 16), 2))
                         Else
                             mem.SetWord(area, (addr + k) * 16, Get16(req, p + 6 + 2 * k))
                         End If
@@ -92,7 +92,7 @@ Friend Class Fins
                     area = WordArea(req(p), addr)
                     If area Is Nothing Then endCode = &H1101 : Exit Do
                     data.Add(req(p))
-                    data.AddRange(Be(mem.GetWord(area, addr * 16), 2))
+                    data.AddRange(BigEndian(mem.GetWord(area, addr * 16), 2))
                     p += 4
                 Loop
             Case Else
@@ -101,9 +101,9 @@ Friend Class Fins
         If endCode <> 0 Then data.Clear()
         ' Response: ICF C0, the addresses swapped back, SID and command echoed, end code, data.
         Dim f As Byte() = Join(New Byte() {&HC0, 0, 2, req(h + 6), req(h + 7), req(h + 8), req(h + 3), req(h + 4), req(h + 5), req(h + 9)},
-                               Be(cmd, 2), Be(endCode, 2), data.ToArray())
+                               BigEndian(cmd, 2), BigEndian(endCode, 2), data.ToArray())
         If Not tcp Then Return f
-        Return Join(Magic, Be(f.Length + 8, 4), Be(2, 4), Be(0, 4), f)
+        Return Join(Magic, BigEndian(f.Length + 8, 4), BigEndian(2, 4), BigEndian(0, 4), f)
     End Function
 
     Private Shared Function Join(ParamArray parts As Byte()()) As Byte()
