@@ -149,7 +149,7 @@ Public Class PLC_Fins
         Dim retc As Integer
         Dim idx As Integer
         Dim wktime As Stopwatch
-        Dim tmp2 As Short
+        Dim tmp As Short
 
         '***未接続
         If Not IsOpened() Then
@@ -249,10 +249,10 @@ Public Class PLC_Fins
             If DevTyp <> 4 AndAlso DevTyp <> 5 Then
 
                 For wkidx As Integer = 0 To wordno - 1
-                    CopyMemory(tmp2, _ComInfo.Bufr, rcvidx)
+                    CopyMemory(tmp, _ComInfo.Bufr, rcvidx)
                     ' The controller sends each word high byte first, so the bytes 12 34
                     ' become &H1234 in data.
-                    data(totalwordno) = System.Net.IPAddress.NetworkToHostOrder(tmp2)
+                    data(totalwordno) = System.Net.IPAddress.NetworkToHostOrder(tmp)
                     totalwordno = totalwordno + 1
                     rcvidx = rcvidx + 2
                 Next
