@@ -757,7 +757,7 @@
                 Case Else
                     ' For bit devices BitNum is -1 here, so RemakeDevice takes the formatting path
                     ' with no bit suffix.
-                    dev = RemakeDevice(DevTyp, (DevNum And &HFFFFFFF0), BitNum, 0)         ' Make the device name which has been cut off last 4bit
+                    dev = RemakeDevice(DevTyp, (DevNum And Not MAX_BIT_NUMBER), BitNum, 0)         ' Make the device name which has been cut off last 4bit
                     ' Example: B12A reads the word at B120, and bit 10 (hex A) is tested. BitNum
                     ' is reused from here on as the bit index.
                     BitNum = DevNum And MAX_BIT_NUMBER
@@ -1487,9 +1487,8 @@
                     ' Example: R01203 becomes R01200.
                     DevNum = (DevNum \ 100) * 100
                 Case Else
-                    ' The literal &HFFFFFFF0 is an Integer with only the low four bits clear. B12A
-                    ' becomes B120.
-                    DevNum = DevNum And &HFFFFFFF0          ' Cut off the last digit
+                    ' The mask clears only the low four bits. B12A becomes B120.
+                    DevNum = DevNum And Not MAX_BIT_NUMBER          ' Cut off the last digit
             End Select
         Else
             ' Dropping BitNum makes RemakeDevice format a plain word name. For example, "DM100.3"
