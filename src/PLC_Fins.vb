@@ -1054,7 +1054,6 @@ Public Class PLC_Fins
     ''' <remarks></remarks>
     Private Function MakeFinsTCPHeader(cmd As Integer) As Integer
         Dim idxsnd As Integer = 0
-        Dim i As Integer
 
         With _ComInfo
             ' The header is 16 bytes: "FINS", a 4-byte length that SetFinsTCPHeaderLength
@@ -1068,12 +1067,10 @@ Public Class PLC_Fins
             '---データ長
             idxsnd = idxsnd + 4
             '---コマンド区分
-            i = System.Net.IPAddress.HostToNetworkOrder(cmd)
-            CopyMemory(.Bufs, idxsnd, i, 4)
+            CopyMemory(.Bufs, idxsnd, System.Net.IPAddress.HostToNetworkOrder(cmd), 4)
             idxsnd = idxsnd + 4
             'ここのコードでエラーコード設定
-            i = 0
-            CopyMemory(.Bufs, idxsnd, i, 4)
+            CopyMemory(.Bufs, idxsnd, 0, 4)
             idxsnd = idxsnd + 4
 
         End With
@@ -1310,8 +1307,7 @@ Public Class PLC_Fins
             '****送信データの作成
             idx = MakeFinsTCPHeader(0)
             ' The request body is a single 4-byte client node number sent as 0.
-            SA1wk = 0
-            CopyMemory(.Bufs, idx, SA1wk, 4)
+            CopyMemory(.Bufs, idx, 0, 4)
             idx = idx + 4
 
             SetFinsTCPHeaderLength(idx)
