@@ -1113,8 +1113,7 @@ Public Class PLC_Fins
             Return
         End If
         ' The length counts the bytes after the length field itself, high byte first.
-        Dim i As Integer = System.Net.IPAddress.HostToNetworkOrder(idx - 8)
-        CopyMemory(_ComInfo.Bufs, 4, i, 4)
+        CopyMemory(_ComInfo.Bufs, 4, System.Net.IPAddress.HostToNetworkOrder(idx - 8), 4)
     End Sub
 
     ''' <summary>応答フレームのヘッダーを検査する</summary>
